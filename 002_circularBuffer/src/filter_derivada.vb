@@ -1,0 +1,211 @@
+''' <summary>
+''' Weighted difference. The output at j is the sum of gain_list(i) * entrada(j - index_list(i)).
+''' Outputs before the largest index are 0, treating the signal as zero before its start.
+''' </summary>
+Public Class filter_derivada
+    Inherits filter
+
+    Private _salida As New circularBuffer(Of Double)
+    Private _index_list As New List(Of Integer)
+    Private _gain_list As New List(Of Double)
+    Private _ganancia As Double
+    Private _order As Integer = 0
+
+    Public Sub New(ByVal nombreFiltro As String, ByVal indexList As Integer(), ByVal gainList As Double(), ByVal gain As Double, ByVal tamaño_salida As Integer)
+
+        Me.name = nombreFiltro
+
+        'las listas se pueden inicializar al crear la clase,
+        ' el orden es cero
+        _order = 0
+        _index_list.Clear()
+        If indexList IsNot Nothing Then
+            For i As Integer = 0 To (indexList.Count - 1)
+                ' _order is the largest index, so j - index never drops below zero once j >=
+                ' _order. Example: indexList {0, 1}, gainList {1, -1}: order 1, output 0 at j = 0,
+                ' x(3) - x(2) at j = 3.
+                If indexList(i) > _order Then _order = indexList(i)
+                _index_list.Add(indexList(i))
+            Next
+        End If
+
+        _gain_list.Clear()
+        If gainList IsNot Nothing Then
+            ' gainList needs at least as many entries as indexList, because execute reads both
+            ' lists at the same position and List throws ArgumentOutOfRangeException on a missing
+            ' entry.
+            For i As Integer = 0 To (gainList.Count - 1)
+                _gain_list.Add(gainList(i))
+            Next
+        End If
+        'la ganancia del filtro derivada es 1, pero se puede
+        'establecer una ganancia adicional
+        _ganancia = gain
+
+        'definimos el tamaño del buffer circular de salida
+        _salida.size = tamaño_salida
+
+
+    End Sub
+
+
+    Public Overrides ReadOnly Property salida As circularBuffer(Of Double)
+        Get
+            Return _salida
+
+        End Get
+
+    End Property
+
+    Public Property index_list() As List(Of Integer)
+        Get
+            Dim lista As New List(Of Integer)
+            For i As Integer = 0 To (_index_list.Count - 1)
+                lista.Add(_index_list.Item(i))
+            Next
+            Return lista
+        End Get
+        Set(value As List(Of Integer))
+            ' _order is computed only in the constructor; this setter leaves it as it was.
+            _index_list.Clear()
+            For i As Integer = 0 To (value.Count - 1)
+                _index_list.Add(value(i))
+            Next
+
+        End Set
+    End Property
+
+
+    Public Property gain_list() As List(Of Double)
+        Get
+            Dim lista As New List(Of Double)
+            For i As Integer = 0 To (_gain_list.Count - 1)
+                lista.Add(_gain_list.Item(i))
+            Next
+            Return lista
+
+        End Get
+        Set(value As List(Of Double))
+            _gain_list.Clear()
+            For i As Integer = 0 To (value.Count - 1)
+                _gain_list.Add(value(i))
+            Next
+
+        End Set
+    End Property
+
+
+    Public Property ganancia As Double
+        Get
+            Return _ganancia
+        End Get
+        Set(value As Double)
+            _ganancia = value
+        End Set
+    End Property
+
+
+    Public Overrides Function clone() As filter
+        ' The clone gets the same settings and a new empty salida of the same size.
+        Return New filter_derivada(name, _index_list.ToArray, _gain_list.ToArray, _ganancia, _salida.size)
+    End Function
+
+    Public Overrides Sub clear()
+        _salida.clear()
+    End Sub
+
+    ''' <summary>
+    ''' no se usa para este tipo de señal
+    ''' </summary>
+    ''' <param name="entrada"></param>
+    ''' <param name="punto"></param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Overrides Function execute(ByRef entrada As circularBuffer(Of UInt16), Optional ByVal punto As Integer = -1) As Double
+        ' Nothing as Double is 0, so this input type always returns 0 and leaves salida unchanged.
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' no se usa para este tipo de señal
+    ''' </summary>
+    ''' <param name="entrada"></param>
+    ''' <param name="punto"></param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Overrides Function execute(ByRef entrada As circularBuffer(Of Short), Optional ByVal punto As Integer = -1) As Double
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' no se usa para este tipo de señal
+    ''' </summary>
+    ''' <param name="entrada"></param>
+    ''' <param name="punto"></param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Overrides Function execute(ByRef entrada As circularBuffer(Of Single), Optional ByVal punto As Integer = -1) As Double
+        Return Nothing
+
+    End Function
+
+    ''' <summary>
+    ''' si no se indica un punto se filtra toda la señal asumiendo ceros
+    ''' antes del principio.
+    ''' </summary>
+    ''' <param name="entrada"></param>
+    ''' <param name="punto"></param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Overrides Function execute(ByRef entrada As circularBuffer(Of Double), Optional ByVal punto As Integer = -1) As Double
+        ' Declared Single, so each sum is rounded to single precision although the inputs and
+        ' gains are Double.
+        Dim resultado As Single
+
+        'si se pasa un entero negativo se toma que se desea procesar en bloque
+        'toda la señal. En caso de que sólo se quiera procesar un valor
+        'basta pasar el punto en el que se lee la señal.
+        If punto < 0 Then
+            'reseteamos el buffer de salida
+            salida.clear()
+            'estamos en bloque
+            'para toda la longitud de la señal
+            For j As Integer = 0 To (entrada.count - 1 - 1)
+                'si se esta realizando en un solo punto basta pasar ese punto
+                'a la señal
+                resultado = 0.0
+                If j >= _order Then
+                    For i As Integer = 0 To (_index_list.Count - 1)
+                        'tomamos la entrada en el punto indicado mas los indices
+                        'especificados
+                        resultado += entrada(j - _index_list.Item(i)) * _gain_list.Item(i)
+                    Next
+                End If
+                ' salida stores the value before _ganancia is applied; only the returned value is
+                ' scaled. In block mode j runs from 0 to count - 2, so salida gets count - 1
+                ' values and the return is the last of them.
+                salida.add(resultado)
+            Next
+        Else
+            resultado = 0.0
+            If punto >= _order Then
+                For i As Integer = 0 To (_index_list.Count - 1)
+                    'tomamos la entrada en el punto indicado mas los indices
+                    'especificados
+                    resultado += entrada(punto - _index_list.Item(i)) * _gain_list.Item(i)
+                Next
+            End If
+            ' Point mode appends to salida without clearing it. punto is a logical index into
+            ' entrada, 0 being the oldest sample.
+            salida.add(resultado)
+        End If
+        'la ganancia adicional del filtro es opcional
+        resultado *= Me._ganancia
+
+        ' In block mode, if entrada has fewer than two samples the loop does not run and 0 is
+        ' returned.
+        Return resultado
+
+    End Function
+
+End Class

@@ -1,0 +1,56 @@
+Imports System.ComponentModel
+Imports System.Windows
+Imports System.Windows.Input
+
+''' <summary>
+''' Only the first ContentRendered sets the flag, so later renders leave it unchanged.
+''' </summary>
+Class MainWindow
+    Private _shown As Boolean = False
+    Private Sub MainWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
+        ' Settings are written to app.xcfg under cfgPath on every close.
+        appCfg.saveToFile(IO.Path.Combine(appCfg.cfgPath, "app.xcfg"))
+    End Sub
+
+    Private Sub MainWindow_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+        Select Case e.Key
+
+        End Select
+    End Sub
+
+    Private Sub window_main_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles Me.SizeChanged
+        Try
+            ' Keeps the right column at least its MinWidth by capping the left one: a 900-wide
+            ' grid gives a left MaxWidth of 700. A grid narrower than that MinWidth yields a
+            ' negative MaxWidth, which WPF rejects; the exception is swallowed and the previous
+            ' cap stays.
+            main_grid.ColumnDefinitions(0).MaxWidth = main_grid.ActualWidth - main_grid.ColumnDefinitions(2).MinWidth
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Private Sub Log_clear_button_Click(sender As Object, e As RoutedEventArgs) Handles log_clear_button.Click
+        log_clear()
+    End Sub
+
+    Private Sub window_main_ContentRendered(sender As Object, e As EventArgs) Handles Me.ContentRendered
+        If (_shown = False) Then
+            _shown = True
+        End If
+    End Sub
+
+    Private Sub Estudios_clear_button_Click(sender As Object, e As RoutedEventArgs) Handles estudios_clear_button.Click
+        estudios_clear()
+    End Sub
+
+    Public Sub New()
+
+        ' Esta llamada es exigida por el diseñador.
+        InitializeComponent()
+
+        ' Agregue cualquier inicialización después de la llamada a InitializeComponent().
+        init(Me)
+        Me.Title = My.Application.Info.ProductName & " - v." & My.Application.Info.Version.ToString(3)
+        log_listbox.ItemsSource = log_list
+    End Sub
+End Class
