@@ -513,7 +513,7 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada As circularBuffer.circu
     If cantidadPuntos = 0 Then cantidadPuntos = puntosEntrada.count
 
     Select Case modoHorizontal
-        Case enums.modosHorizontal.desplazar, enums.modosHorizontal.compress, enums.modosHorizontal.avanceContinuo
+        Case enums.modosHorizontal.FIXED_MOVING, enums.modosHorizontal.AUTOSIZE, enums.modosHorizontal.FIXED_RESTART
             startInputSample = startIndex
             endInputSample = startIndex + cantidadPuntos - 1
     End Select
@@ -522,13 +522,13 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada As circularBuffer.circu
     ' count. For example, with count 100, start 90 and 20 points, the end becomes 99.
     If endInputSample >= puntosEntrada.count Then endInputSample = puntosEntrada.count - 1
 
-    ' autoFit seeds from the first sample and widens in the loop. compress only seeds and never
-    ' widens. recortar takes the caller's limits.
+    ' AUTOSIZE seeds from the first sample and widens in the loop. FIXED_CENTERED only seeds and never
+    ' widens. FIXED takes the caller's limits.
     Select Case modoVertical
-        Case enums.modosVertical.autoFit, enums.modosVertical.compress
+        Case enums.modosVertical.AUTOSIZE, enums.modosVertical.FIXED_CENTERED
             minimo = puntosEntrada(startInputSample)
             maximo = puntosEntrada(startInputSample)
-        Case enums.modosVertical.recortar
+        Case enums.modosVertical.FIXED
             minimo = minimoY
             maximo = maximoY
     End Select
@@ -537,7 +537,7 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada As circularBuffer.circu
 
     For i = startInputSample To endInputSample
         y = puntosEntrada(i)
-        If modoVertical = enums.modosVertical.autoFit Then
+        If modoVertical = enums.modosVertical.AUTOSIZE Then
             If y > maximo Then maximo = y
             If y < minimo Then minimo = y
         End If
@@ -580,7 +580,7 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada() As Double, ByRef punt
     If cantidadPuntos = 0 Then cantidadPuntos = puntosEntrada.Count
 
     Select Case modoHorizontal
-        Case enums.modosHorizontal.desplazar, enums.modosHorizontal.compress, enums.modosHorizontal.avanceContinuo
+        Case enums.modosHorizontal.FIXED_MOVING, enums.modosHorizontal.AUTOSIZE, enums.modosHorizontal.FIXED_RESTART
             startInputSample = startIndex
             endInputSample = startIndex + cantidadPuntos - 1
     End Select
@@ -588,10 +588,10 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada() As Double, ByRef punt
     If endInputSample >= puntosEntrada.Count Then endInputSample = puntosEntrada.Count - 1
 
     Select Case modoVertical
-        Case enums.modosVertical.autoFit, enums.modosVertical.compress
+        Case enums.modosVertical.AUTOSIZE, enums.modosVertical.FIXED_CENTERED
             minimo = CSng(puntosEntrada(CInt(startInputSample)))
             maximo = CSng(puntosEntrada(CInt(startInputSample)))
-        Case enums.modosVertical.recortar
+        Case enums.modosVertical.FIXED
             minimo = minimoY
             maximo = maximoY
     End Select
@@ -601,7 +601,7 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada() As Double, ByRef punt
     ' i is a Single because startInputSample is one, so each index is converted back with CInt.
     For i = startInputSample To endInputSample
         y = CSng(puntosEntrada(CInt(i)))
-        If modoVertical = enums.modosVertical.autoFit Then
+        If modoVertical = enums.modosVertical.AUTOSIZE Then
             If y > maximo Then maximo = y
             If y < minimo Then minimo = y
         End If

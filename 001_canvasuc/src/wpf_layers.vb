@@ -8,7 +8,7 @@ Imports System.Windows.Media
 ''' m_children_visuals, not from Children.
 ''' </summary>
 Public Class wpf_layers
-    Inherits Canvas
+    Inherits System.Windows.Controls.Canvas
 
     Protected Friend ReadOnly m_children_uicontrols As UIElementCollection
     ''' <summary>
@@ -45,8 +45,8 @@ Public Class wpf_layers
     Public Sub AddObject_UI(ByRef o As Object, Optional zOrder As Integer = -1)
         If (zOrder < 0) Then zOrder = m_children_visuals.Count
         ' Controls are pinned to the top left. ArrangeOverride reads these values.
-        Canvas.SetTop(o, 0)
-        Canvas.SetLeft(o, 0)
+        System.Windows.Controls.Canvas.SetTop(o, 0)
+        System.Windows.Controls.Canvas.SetLeft(o, 0)
         m_children_uicontrols.Add(o)
         m_children_visuals.Add(zOrder, o)
     End Sub
@@ -94,8 +94,8 @@ Public Class wpf_layers
 
         For Each child As UIElement In Me.m_children_uicontrols
             If (TypeOf child Is UIElement) Then
-                Dim left As Double = Canvas.GetLeft(child)
-                Dim top As Double = Canvas.GetTop(child)
+                Dim left As Double = System.Windows.Controls.Canvas.GetLeft(child)
+                Dim top As Double = System.Windows.Controls.Canvas.GetTop(child)
                 child.Arrange(New Rect(New Point(left, top), child.DesiredSize))
                 Panel.SetZIndex(child, 0)
             End If

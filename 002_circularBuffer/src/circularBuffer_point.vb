@@ -23,12 +23,12 @@ Public Class circularBuffer_point
                         ByVal dpmmX As Single, _
                         ByVal inputPpmm As Single, _
                         ByRef puntos As circularBuffer_point, _
-                        ByRef updated_output_rect As Rect, _
-                        ByVal modoHorizontal As modosHorizontal, _
-                        ByVal modoVertical As modosVertical, _
-                        ByVal forceIntoRegion As Boolean, _
-                        ByVal fromPreviousPoint As Boolean, _
-                        ByRef lastPoint As Point _
+                        Optional ByRef updated_output_rect As Rect = Nothing, _
+                        Optional ByVal modoHorizontal As modosHorizontal = modosHorizontal.AUTOSIZE, _
+                        Optional ByVal modoVertical As modosVertical = modosVertical.AUTOSIZE, _
+                        Optional ByVal forceIntoRegion As Boolean = False, _
+                        Optional ByVal fromPreviousPoint As Boolean = False, _
+                        Optional ByRef lastPoint As Point = Nothing _
                         ) As informacion_dibujarCurva
 
 

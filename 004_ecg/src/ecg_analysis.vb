@@ -200,14 +200,14 @@ Public Class ecg_analysis
             Dim tmp As New strECGPoint(Of Double)
             Dim chnl() As ecg_derivation.ecg_derivations = tmp.channels.Keys.ToArray
             For Each key In chnl
-                tmp.channels(key) = channels(key).data.get_item(i)
+                tmp.channels(key) = channels(key).data.item(i)
             Next
             this = tmp
         End Get
         Set(value As strECGPoint(Of Double))
             Dim chnl() As ecg_derivation.ecg_derivations = value.channels.Keys.ToArray
             For Each key In chnl
-                channels(key).data.set_item(i, value.channels(key))
+                channels(key).data.item(i) = value.channels(key)
             Next
         End Set
     End Property
@@ -451,7 +451,7 @@ Public Class ecg_analysis
         ' accepted beats. At 500 Hz these are 1000 and 100 samples.
         Dim ventana As Int32 = _samplingFrequency * 2
         Dim ventana2 As Double = samplingFrequency / 1000 * 200
-        Dim index_a_revisar As Single = filtros_pan_tompkins.Last.filters(derivacion).salida.get_item(lastIndex)
+        Dim index_a_revisar As Single = filtros_pan_tompkins.Last.filters(derivacion).salida.item(lastIndex)
 
 
         ' Resizes the threshold window whenever a change in sampling frequency changes its length.
@@ -664,12 +664,12 @@ Public Class ecg_analysis
     ''' </summary>
     Protected Friend Function busca_punto_q(ByRef data As complex.ecg_measurements_data, derivacionToma As ecg_derivation.ecg_derivations, input As circularBuffer.circularBuffer(Of Double)) As Boolean
 
-        Dim ref_value As Double = input.get_item(data.point_R)
+        Dim ref_value As Double = input.item(data.point_R)
         Dim max_value As Double = 0
         Dim indiceMaximoQ As Int32 = data.point_R
         For i = data.point_R - samplingFrequency * 0.1 To data.point_R
-            If Math.Abs(input.get_item(i) - ref_value) > max_value Then
-                max_value = Math.Abs(input.get_item(i) - ref_value)
+            If Math.Abs(input.item(i) - ref_value) > max_value Then
+                max_value = Math.Abs(input.item(i) - ref_value)
                 indiceMaximoQ = i
             End If
         Next
@@ -684,12 +684,12 @@ Public Class ecg_analysis
     ''' </summary>
     Protected Friend Function busca_punto_s(ByRef data As complex.ecg_measurements_data, derivacionToma As ecg_derivation.ecg_derivations, input As circularBuffer.circularBuffer(Of Double)) As Boolean
 
-        Dim ref_value As Double = input.get_item(data.point_R)
+        Dim ref_value As Double = input.item(data.point_R)
         Dim max_value As Double = 0
         Dim indiceMaximoS As Int32 = data.point_R
         For i = data.point_R To data.point_R + samplingFrequency * 0.1
-            If Math.Abs(input.get_item(i) - ref_value) > max_value Then
-                max_value = Math.Abs(input.get_item(i) - ref_value)
+            If Math.Abs(input.item(i) - ref_value) > max_value Then
+                max_value = Math.Abs(input.item(i) - ref_value)
                 indiceMaximoS = i
             End If
         Next
@@ -709,7 +709,7 @@ Public Class ecg_analysis
         Dim retornarJ As Int32 = data.point_S
         For i = data.point_S To data.point_S + samplingFrequency * 0.1
             ' The first pass compares S with the sample before it, so a rising S gives J = S.
-            If in_.get_item(i) >= in_.get_item(i - 1) Then
+            If in_.item(i) >= in_.item(i - 1) Then
                 retornarJ = i
                 Exit For
             End If
@@ -758,7 +758,7 @@ Public Class ecg_analysis
     Private Function get_max_distance_index(ByRef input As circularBuffer.circularBuffer(Of Double), point1 As Int32, point2 As Int32) As Integer
 
         Dim first_is_positive As Boolean = False
-        If input.get_item((point1 + point2) / 2) > 0 Then
+        If input.item((point1 + point2) / 2) > 0 Then
             first_is_positive = True
         End If
 
@@ -767,13 +767,13 @@ Public Class ecg_analysis
         Dim max_index As Int32 = point1
         For y = point1 To point2
             If first_is_positive Then
-                If input.get_item(y) > max_value Then
-                    max_value = input.get_item(y)
+                If input.item(y) > max_value Then
+                    max_value = input.item(y)
                     max_index = y
                 End If
             Else
-                If input.get_item(y) < max_value Then
-                    max_value = input.get_item(y)
+                If input.item(y) < max_value Then
+                    max_value = input.item(y)
                     max_index = y
                 End If
             End If

@@ -60,7 +60,7 @@ Public Class ecg_channel
     End Property
     ' Output direct draw
     Public output_draw_pen_signal As Pen = New System.Windows.Media.Pen(System.Windows.Media.Brushes.White, 1.0)
-    Public output_draw_pen_signal_gdi As System.Drawing.Pen = New Drawing.Pen(Drawing.Color.GreenYellow, 1.0)
+    Public output_draw_pen_signal_gdi As System.Drawing.Pen = New System.Drawing.Pen(System.Drawing.Color.GreenYellow, 1.0)
     ' Channel text
     Private _output_brush_text As Brush
     Public Property output_brush_text As Brush

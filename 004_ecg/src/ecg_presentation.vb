@@ -31,6 +31,8 @@ Public Class ecg_presentation
         ECG_PRESENTATION_AVR_AVF
         ECG_PRESENTATION_I_III_AVR_AVF
         ECG_PRESENTATION_3x4            'Tipo de presentacion estandar 3 filas x4 canales
+        ECG_PRESENTATION_6x1            '1 columna x 6 filas: I, II, III, aVR, aVL, aVF
+        ECG_PRESENTATION_6x1__V1_V6     '1 columna x 6 filas: V1 a V6
     End Enum
 
     Private Shadows _EnumValue As ecg_presentations = ecg_presentations.ECG_PRESENTATION_I_AVF_V1_V6       'Almacena el valor de la enumeracion
