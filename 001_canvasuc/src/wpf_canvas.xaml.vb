@@ -190,7 +190,7 @@ Public Shared Sub gdi_draw_grid_mm(ByVal wb As System.Windows.Media.Imaging.Writ
     bmp.Dispose()
 
     ' Without a dirty rectangle, Unlock publishes nothing. Here the whole bitmap is marked.
-    wb.AddDirtyRect(New Windows.Int32Rect(0, 0, CInt(wb.Width), CInt(wb.Height)))
+    wb.AddDirtyRect(New Windows.Int32Rect(0, 0, wb.PixelWidth, wb.PixelHeight))
     wb.Unlock()
 End Sub
 
@@ -340,7 +340,7 @@ Private Sub m_layers_SizeChanged(ByVal sender As Object, ByVal e As Windows.Size
     Me.Draw(wpf_layer_info.ChangeType.Resize)
 End Sub
 ''' <summary>
-''' Obtiene el dpi de la pantalla y almacena las variables __dpiX y __dpiY.
+''' Obtiene el dpi de la pantalla y lo almacena en _dpiX y _dpiY (que actualizan dpmmX y dpmmY).
 ''' </summary>
 Private Sub get_dpi()
     Try
@@ -348,11 +348,11 @@ Private Sub get_dpi()
         ' gives 120 dpi. This fails while MainWindow has no presentation source, and then 96 dpi
         ' is kept.
         Dim m As Windows.Media.Matrix = Windows.PresentationSource.FromVisual(System.Windows.Application.Current.MainWindow).CompositionTarget.TransformToDevice
-        __dpiX = 96.0 * m.M11
-        __dpiY = 96.0 * m.M22
+        _dpiX = 96.0 * m.M11
+        _dpiY = 96.0 * m.M22
     Catch ex As Exception
-        __dpiX = 96.0
-        __dpiY = 96.0
+        _dpiX = 96.0
+        _dpiY = 96.0
     End Try
 End Sub
 

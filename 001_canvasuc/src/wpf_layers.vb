@@ -24,6 +24,9 @@ Public Class wpf_layers
 
     Public Sub ClearChildren()
         Me.m_children_uicontrols.Clear()
+        For Each l In m_layers
+            RemoveVisualChild(l.Visual)
+        Next
         m_children_visuals.Clear()
         m_layers.Clear()
     End Sub
@@ -40,6 +43,7 @@ Public Class wpf_layers
 
         m_layers.Add(r)
         m_children_visuals.Add(zOrder, r.Visual)
+        AddVisualChild(r.Visual)
     End Sub
 
     Public Sub AddObject_UI(ByRef o As Object, Optional zOrder As Integer = -1)
