@@ -31,11 +31,8 @@ Public Class filter_ma
 #Region "métodos sobrecargados privados"
 #End Region
 #Region "métodos sobrecargados públicos"
-    ''' <summary>
-    ''' Returns Nothing rather than a copy.
-    ''' </summary>
     Public Overrides Function clone() As filter
-        Return Nothing
+        Return New filter_ma(name, _points, _salida.size)
     End Function
     Public Overrides Sub clear()
 
