@@ -99,13 +99,13 @@ Public Class filter_iir
         Dim resultado As Double
         'la salida de la ultima da el resultado
         If _etapas.Count > 0 Then
-            ' Only stage 0 uses punto. Later stages always process just the newest point of the
-            ' previous stage's salida, so in block mode they see only its last value. With no
-            ' stages 0 is returned.
+            ' In point mode each later stage filters the newest point of the previous stage's
+            ' salida; in block mode (punto < 0) it filters that whole salida. With no stages 0 is
+            ' returned.
             resultado = _etapas(0).execute(entrada, punto)
             If _etapas.Count > 1 Then
                 For i As Short = 1 To (_etapas.Count - 1)
-                    resultado = _etapas(i).execute((_etapas(i - 1).salida), (_etapas(i - 1).salida.count - 1))
+                    resultado = _etapas(i).execute((_etapas(i - 1).salida), If(punto < 0, punto, _etapas(i - 1).salida.count - 1))
 
                 Next
             End If
@@ -122,7 +122,7 @@ Public Class filter_iir
             resultado = _etapas(0).execute(entrada, punto)
             If _etapas.Count > 1 Then
                 For i As Short = 1 To (_etapas.Count - 1)
-                    resultado = _etapas(i).execute((_etapas(i - 1).salida), (_etapas(i - 1).salida.count - 1))
+                    resultado = _etapas(i).execute((_etapas(i - 1).salida), If(punto < 0, punto, _etapas(i - 1).salida.count - 1))
 
                 Next
             End If
@@ -139,7 +139,7 @@ Public Class filter_iir
             resultado = _etapas(0).execute(entrada, punto)
             If _etapas.Count > 1 Then
                 For i As Integer = 1 To (_etapas.Count - 1)
-                    resultado = _etapas(i).execute((_etapas(i - 1).salida), (_etapas(i - 1).salida.count - 1))
+                    resultado = _etapas(i).execute((_etapas(i - 1).salida), If(punto < 0, punto, _etapas(i - 1).salida.count - 1))
 
                 Next
             End If
@@ -155,7 +155,7 @@ Public Class filter_iir
             resultado = _etapas(0).execute(entrada, punto)
             If _etapas.Count > 1 Then
                 For i As Integer = 1 To (_etapas.Count - 1)
-                    resultado = _etapas(i).execute((_etapas(i - 1).salida), (_etapas(i - 1).salida.count - 1))
+                    resultado = _etapas(i).execute((_etapas(i - 1).salida), If(punto < 0, punto, _etapas(i - 1).salida.count - 1))
 
                 Next
             End If

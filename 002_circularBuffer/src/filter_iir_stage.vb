@@ -130,7 +130,7 @@ Public Class filter_iir_stage
 
 #Region "execute"
     ''' <summary>
-    ''' There are two modes. With puntoEntrada left at Integer.MinValue, salida is rebuilt from the
+    ''' There are two modes. With a negative puntoEntrada (the default), salida is rebuilt from the
     ''' whole of entrada. Otherwise only sample puntoEntrada is filtered and one output is appended.
     ''' The last output computed is returned. Example with b = {0.5, 0.5}, a = {1, -0.9}, ganancia =
     ''' 1 and x = 2, 4: y0 = 0.5*2 = 1, and y1 = 0.5*4 + 0.5*2 + 0.9*1 = 3.9.
@@ -143,9 +143,7 @@ Public Class filter_iir_stage
 
         orden = OrdenFiltro()
 
-        ' Only this exact value selects whole-buffer mode. Any other negative value goes to the
-        ' single-sample branch and is used as an index into entrada.
-        If puntoEntrada = Integer.MinValue Then
+        If puntoEntrada < 0 Then
             'QUEEEEEEE?????
             salida.clear()
             ' Stops one sample before the end of entrada, so the newest sample gets no output in
@@ -262,7 +260,7 @@ Salir_OK:
 
         orden = OrdenFiltro()
 
-        If puntoEntrada = Integer.MinValue Then
+        If puntoEntrada < 0 Then
             'QUEEEEEEE?????
             salida.clear()
             For i As Integer = 0 To entrada.count - 1 - 1
@@ -361,7 +359,7 @@ Salir_OK:
 
         orden = OrdenFiltro()
 
-        If puntoEntrada = Integer.MinValue Then
+        If puntoEntrada < 0 Then
             'QUEEEEEEE?????
             salida.clear()
             For i As Integer = 0 To entrada.count - 1 - 1
@@ -450,8 +448,7 @@ Salir_OK:
 
     End Function
     ''' <summary>
-    ''' Same algorithm, except that here any negative puntoEntrada, not only Integer.MinValue,
-    ''' selects whole-buffer mode.
+    ''' Same algorithm as the UInt16 overload, for Double input.
     ''' </summary>
     Public Overloads Function execute(ByRef entrada As circularBuffer(Of Double), Optional ByVal puntoEntrada As Integer = Integer.MinValue) As Double
 
