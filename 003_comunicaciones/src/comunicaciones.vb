@@ -298,6 +298,8 @@ Public Class hidDevice_information
         CONECTADO = 0
         CONECTANDO = 1
         DESCONECTADO = 2
+        CONECTADO_PRIMERVOLCADO = 3
+        CONECTADO_VOLCADOCOMPLETO = 4
     End Enum
 
     ''' <summary>
@@ -373,7 +375,7 @@ Public Class hidDevice_information
         If hidPort Is Nothing Then Exit Sub
 
         Select Case _estadoConexion
-            Case estadosConexion.CONECTADO, estadosConexion.CONECTANDO
+            Case estadosConexion.CONECTADO, estadosConexion.CONECTANDO, estadosConexion.CONECTADO_PRIMERVOLCADO, estadosConexion.CONECTADO_VOLCADOCOMPLETO
                 hidPort._state = portState.PORT_STATES._OPENED
             Case estadosConexion.DESCONECTADO
                 hidPort._state = portState.PORT_STATES._WAITING_USB_CONNECTION

@@ -10,6 +10,7 @@ Public MustInherit Class hidDevice
         MyBase.New(uiThreadParent)
         _usbhid = usbhid
         _device_name = device_name
+        information = New hidDevice_information With {._vendorId = vendorId, ._productId = productId}
         port = New hidPort(Me)
     End Sub
     Enum codigoEventos As Byte
