@@ -46,6 +46,8 @@ Public MustInherit Class Protocol
     Private Shared _protocolos As New List(Of Protocol)
     Public Shared Function getProtocolos() As Protocol()
         Dim cuantos As Integer = _protocolos.Count
+        ' One instance of each protocol built without arguments; the others need the device model.
+        If cuantos = 0 Then _protocolos.AddRange({New protocolo_ascii_fenreto, New protocolo_usb_bin})
 
         Return _protocolos.ToArray
     End Function

@@ -77,10 +77,11 @@ Public MustInherit Class dispositivo
 
     Public Sub setProtocolo(ByVal protocolo As comunicaciones.Protocol)
         _protocolo = protocolo
+        RaiseEvent protocoloChanged()
     End Sub
 
     Public Sub setProtocolo(ByVal id As comunicaciones.Protocol.PROTOCOLOS)
-        _protocolo = comunicaciones.Protocol.getProtocolos(id)
+        setProtocolo(comunicaciones.Protocol.getProtocolo(id))
     End Sub
 
 #End Region
@@ -292,6 +293,8 @@ Public MustInherit Class dispositivo
             For i As Integer = 0 To count - 1
                 Me.lastSentBuffer.Add(buffer(i))
             Next i
+        Else
+            count = Me.lastSentBuffer.Count
         End If
 
         ' With nothing to send, return False without touching the timeout.
