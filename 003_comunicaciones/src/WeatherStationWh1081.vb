@@ -157,17 +157,14 @@ Public Class WeatherStationWh1081
         temp = Me.readByteFromMemory(address + 1)
         temp <<= 8
         temp += Me.readByteFromMemory(address)
-        ' Any raw value with the top bit set comes back as Short.MaxValue.
-        If temp > Short.MaxValue Then
-            result = Short.MaxValue
+        ' Bit 15 is the sign and bits 0 to 14 the magnitude, as setShortInMemory writes them: 0x19,
+        ' 0x80 reads as -25.
+        If temp And &H8000 Then
+            temp = temp And &H7FFF
+            result = temp
+            result *= -1
         Else
-            If temp And &H8000 Then
-                temp = temp And &HEFFF
-                result = temp
-                result *= -1
-            Else
-                result = temp
-            End If
+            result = temp
         End If
         Return result
     End Function

@@ -149,7 +149,7 @@ Public Class binario7bits
     ''' </summary>
     Private Function calculaChecksum(ByRef lista As List(Of Byte)) As Byte
         Dim suma As Int16 = 0
-        For i As Byte = 0 To lista.Count - 1
+        For i As Integer = 0 To lista.Count - 1
             suma += lista(i)
             Do While suma > 255
                 suma -= 256
@@ -220,7 +220,8 @@ Public Class binario7bits
         If addr = Me._modelo Then
             Dim i As UInt16 = 3
 
-            Do While Chr(data(i)) = "W"c
+            ' The checksum and end byte are never read as a 'W' group.
+            Do While i < data.Length - 2 AndAlso Chr(data(i)) = "W"c
                 Dim address As Byte = data(i + 1) And &H7F
                 i += 2
                 If procesaVariables Is Nothing Then
@@ -238,6 +239,7 @@ Public Class binario7bits
                         ok = True
                     End If
                 Loop
+                i += 1 ' salta el breakByte
 
             Loop
 

@@ -115,7 +115,7 @@ Public Class protocolo_ascii
     ''' </summary>
     Private Function calculaChecksum(ByRef lista As List(Of Byte)) As Byte
         Dim suma As Int16 = 0
-        For i As Byte = 0 To lista.Count - 1
+        For i As Integer = 0 To lista.Count - 1
             suma += lista(i)
             ' After each add the sum is at most 510, so this loop runs at most once and brings it
             ' back to 0..255.

@@ -161,7 +161,7 @@ Public Class protocolo_ascii_fenreto
     ''' </summary>
     Private Function calculaChecksum(ByRef lista As List(Of Byte)) As Byte
         Dim chksum As Short = 0
-        For i As Byte = 0 To lista.Count - 1
+        For i As Integer = 0 To lista.Count - 1
             chksum += lista(i)
             While chksum > 255
                 chksum -= 256
