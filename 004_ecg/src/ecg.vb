@@ -312,6 +312,10 @@ Public Class ecg
             For Each d In ecg_scaled.channels.Keys.ToArray
                 ecg_scaled.channels(d).data.copyTo(ecg_output.channels(d).data)
             Next
+            ' The derived leads are left empty for calculateChannels_offline to fill.
+            For Each d In {ecg_derivation.ecg_derivations.III, ecg_derivation.ecg_derivations.aVR, ecg_derivation.ecg_derivations.aVL, ecg_derivation.ecg_derivations.aVF}
+                ecg_output.channels(d).data.clear()
+            Next
         End If
     End Sub
 
@@ -754,6 +758,7 @@ Public Class ecg
     <XmlRoot("ecg", Namespace:="", IsNullable:=False)> _
     Public Class serialized
 
+        <Serializable()>
         Public Structure channel
             Public derivation As ecg_derivation.ecg_derivations
             Public rawdata As List(Of UShort)
