@@ -465,9 +465,9 @@ Public Class ecg_analysis
             ' unstable start. Every path in it returns, so the threshold reset at the end is never
             ' reached from here.
             If lastIndex >= puntosZonaInestable + ventana Then
-                filtros_pan_tompkins.Last.filters(derivacion).salida.copyTo(filtros_pan_tompkins.Last.filters(derivacion).salida.count - ventana, b_adquisicion_buffer, 0, ventana)
-                ' The adaptive threshold is 35% of the largest output in the last two seconds, so
-                ' a peak of 1000 gives 350.
+                filtros_pan_tompkins.Last.filters(derivacion).salida.copyTo(lastIndex + 1 - ventana, b_adquisicion_buffer, 0, ventana)
+                ' The adaptive threshold is 35% of the largest output in the two seconds up to
+                ' lastIndex, so a peak of 1000 gives 350.
                 b_threshold = b_adquisicion_buffer.Max * 0.35
 
                 ' rr_time_window counts down 100 ms from the first crossing. If it expires before
@@ -751,14 +751,14 @@ Public Class ecg_analysis
     End Function
 
     ''' <summary>
-    ''' Polarity comes from the midpoint sample: a positive midpoint picks the highest value,
+    ''' Polarity comes from the first sample: a positive first sample picks the highest value,
     ''' otherwise the lowest. The search starts from 0, so point1 is returned when no sample lies on
     ''' the chosen side of zero.
     ''' </summary>
     Private Function get_max_distance_index(ByRef input As circularBuffer.circularBuffer(Of Double), point1 As Int32, point2 As Int32) As Integer
 
         Dim first_is_positive As Boolean = False
-        If input.item((point1 + point2) / 2) > 0 Then
+        If input.item(point1) > 0 Then
             first_is_positive = True
         End If
 
