@@ -33,7 +33,7 @@ Public Class applicationConfig
         serial_port = "COM1"
         ecg_presentation = ecg.ecg_presentation.ecg_presentations.ecg_presentation_6x1
         ecg_measurement_presentation = ecg.ecg_presentation.ecg_presentations.ecg_presentation_6x1__V1_V6
-        ecg_speed = ecg.ecg_speed.ecg_speeds.ecg_speed_25
+        ecg_speed = ecg.ecg_speed.ecg_speeds.ECG_SPEED_25MM
     End Sub
     ''' <summary>
     ''' The three paths stay empty until this runs, so call it before using cfgPath or logPath.

@@ -54,16 +54,16 @@ Public Class ecg_settings
         Get
             Select Case gain
                 Case GAIN_ENUM._2_5MM_MV
-                    Return ecg.ecg_gain.ecg_gains._2_5mm_mV
+                    Return ecg.ecg_gain.ecg_gains.ECG_GAIN_X0_25
                 Case GAIN_ENUM._5MM_MV
-                    Return ecg.ecg_gain.ecg_gains._5mm_mV
+                    Return ecg.ecg_gain.ecg_gains.ECG_GAIN_X0_5
                 Case GAIN_ENUM._10MM_MV
-                    Return ecg.ecg_gain.ecg_gains._10mm_mV
+                    Return ecg.ecg_gain.ecg_gains.ECG_GAIN_X1
                 Case GAIN_ENUM._20MM_MV
-                    Return ecg.ecg_gain.ecg_gains._20mm_mV
+                    Return ecg.ecg_gain.ecg_gains.ECG_GAIN_X2
                 Case Else
                     'si no está definido, devuelve 10mm/mV
-                    Return ecg.ecg_gain.ecg_gains._10mm_mV
+                    Return ecg.ecg_gain.ecg_gains.ECG_GAIN_X1
             End Select
         End Get
     End Property

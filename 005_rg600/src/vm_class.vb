@@ -138,7 +138,7 @@ Public Class vm_class
 	Public Function cmd_port_open_can_exec(ByVal e) As Boolean
 		If Not serial_ports_list.Count > 0 Then Return False
 		If i_port Is Nothing Then Return True
-		If i_port.state = portState.PORT_STATES.PORT_STATE_OPEN Then Return False
+		If i_port.state = portState.PORT_STATES._OPENED Then Return False
 		Return True
 	End Function
 	Dim _cmd_port_close As RelayCommand = Nothing
@@ -159,7 +159,7 @@ Public Class vm_class
 
 	Public Function cmd_port_close_can_exec(ByVal e) As Boolean
 		If i_port Is Nothing Then Return False
-		If i_port.state = portState.PORT_STATES.PORT_STATE_CLOSING Or i_port.state = portState.PORT_STATES.PORT_STATE_CLOSED Then Return False
+		If i_port.state = portState.PORT_STATES._CLOSING Or i_port.state = portState.PORT_STATES._CLOSED Then Return False
 		Return True
 	End Function
 

@@ -59,7 +59,7 @@ End Sub
 ''' </summary>
 Private Sub MyApplication_UnhandledException(sender As Object, e As UnhandledExceptionEventArgs)
 
-    errorHandler.writeLog(CType(e.ExceptionObject, Exception), Diagnostics.TraceEventType.Error, "Unhandled Exception")
+    errorHandler.writeLog(CType(e.ExceptionObject, Exception), System.Diagnostics.TraceEventType.Error, "Unhandled Exception")
     Dim dr As MsgBoxResult = MsgBox(CType(e.ExceptionObject, Exception).ToString())
 
 End Sub
@@ -70,7 +70,7 @@ End Sub
 ''' </summary>
 Public Sub Raise_Exception(ex As Exception)
 
-    errorHandler.writeLog(ex, Diagnostics.TraceEventType.Error, "Raised Exception")
+    errorHandler.writeLog(ex, System.Diagnostics.TraceEventType.Error, "Raised Exception")
     Dim dr As MsgBoxResult = MsgBox(ex.ToString())
 
 End Sub
