@@ -31,21 +31,25 @@ Public Module module_gui
             Dim numberOfColumns As Byte = 0
 
             Select Case presentation
-                Case ecg.ecg_presentation.ecg_presentations.Cabrera4X3
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_3x4
                     numberOfColumns = 4
                     numberOfRows = 3
-                Case ecg.ecg_presentation.ecg_presentations.Frank1X3,
-                    ecg.ecg_presentation.ecg_presentations.Cabrera1X3
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_I_III,
+                    ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_AVR_AVF
                     numberOfColumns = 1
                     numberOfRows = 3
-                Case ecg.ecg_presentation.ecg_presentations.Monty2X3
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_I_III_AVR_AVF
                     numberOfColumns = 2
                     numberOfRows = 3
-                Case ecg.ecg_presentation.ecg_presentations.Estandar1X12
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_I_V6
                     numberOfColumns = 1
                     numberOfRows = 12
-                Case ecg.ecg_presentation.ecg_presentations.Nasa2X6
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_I_AVF_V1_V6
                     numberOfColumns = 2
+                    numberOfRows = 6
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_6x1,
+                    ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_6x1__V1_V6
+                    numberOfColumns = 1
                     numberOfRows = 6
             End Select
 
@@ -75,7 +79,7 @@ Public Module module_gui
                 Dim salto As Byte = numberOfRows
                 Dim row As Byte
                 ' Channels are numbered column by column, so stepping by numberOfRows visits the
-                ' top cell of each column. For Cabrera4X3 that is indices 0, 3, 6 and 9.
+                ' top cell of each column. For ECG_PRESENTATION_3x4 that is indices 0, 3, 6 and 9.
                 For row = 0 To maximo Step salto
                     canales(row).config_is_first_row = True
                 Next
@@ -86,8 +90,8 @@ Public Module module_gui
                 canales(numberOfRows * numberOfColumns - 1).config_draw_time_end = True
                 For iColumna = 0 To numberOfColumns - 1
                     For iFila = 0 To numberOfRows - 1
-                        ' Column-major index. In Nasa2X6, channel 7 is column 1, row 1, and gets
-                        ' the area (0.5, 1/6, 0.5, 1/6) of the canvas.
+                        ' Column-major index. In ECG_PRESENTATION_I_AVF_V1_V6, channel 7 is column 1,
+                        ' row 1, and gets the area (0.5, 1/6, 0.5, 1/6) of the canvas.
                         Dim channel As Integer = iColumna * numberOfRows + iFila
                         ' The / operator divides in floating point, so these fractions are not
                         ' truncated to zero.
@@ -103,27 +107,28 @@ Public Module module_gui
             End If
 
 
-            ' Derivations follow the same column-major order. In Cabrera4X3 the first column holds
-            ' I, II, III and the second holds AVR, AVL, AVF.
+            ' Derivations follow the same column-major order. In ECG_PRESENTATION_3x4 the first
+            ' column holds I, II, III and the second holds AVR, AVL, AVF.
             Select Case presentation
-                Case ecg.ecg_presentation.ecg_presentations.Frank1X3
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_I_III
                     canales(0).derivation = ecg_derivation.ecg_derivations.I
                     canales(1).derivation = ecg_derivation.ecg_derivations.II
                     canales(2).derivation = ecg_derivation.ecg_derivations.III
-                Case ecg.ecg_presentation.ecg_presentations.Cabrera1X3
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_AVR_AVF
                     canales(0).derivation = ecg_derivation.ecg_derivations.AVR
                     canales(1).derivation = ecg_derivation.ecg_derivations.AVL
                     canales(2).derivation = ecg_derivation.ecg_derivations.AVF
-                Case ecg.ecg_presentation.ecg_presentations.Monty2X3
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_I_III_AVR_AVF,
+                        ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_6x1
                     canales(0).derivation = ecg_derivation.ecg_derivations.I
                     canales(1).derivation = ecg_derivation.ecg_derivations.II
                     canales(2).derivation = ecg_derivation.ecg_derivations.III
                     canales(3).derivation = ecg_derivation.ecg_derivations.AVR
                     canales(4).derivation = ecg_derivation.ecg_derivations.AVL
                     canales(5).derivation = ecg_derivation.ecg_derivations.AVF
-                Case ecg.ecg_presentation.ecg_presentations.Estandar1X12,
-                        ecg.ecg_presentation.ecg_presentations.Nasa2X6,
-                        ecg.ecg_presentation.ecg_presentations.Cabrera4X3
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_I_V6,
+                        ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_I_AVF_V1_V6,
+                        ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_3x4
                     canales(0).derivation = ecg_derivation.ecg_derivations.I
                     canales(1).derivation = ecg_derivation.ecg_derivations.II
                     canales(2).derivation = ecg_derivation.ecg_derivations.III
@@ -136,6 +141,13 @@ Public Module module_gui
                     canales(9).derivation = ecg_derivation.ecg_derivations.V4
                     canales(10).derivation = ecg_derivation.ecg_derivations.V5
                     canales(11).derivation = ecg_derivation.ecg_derivations.V6
+                Case ecg.ecg_presentation.ecg_presentations.ECG_PRESENTATION_6x1__V1_V6
+                    canales(0).derivation = ecg_derivation.ecg_derivations.V1
+                    canales(1).derivation = ecg_derivation.ecg_derivations.V2
+                    canales(2).derivation = ecg_derivation.ecg_derivations.V3
+                    canales(3).derivation = ecg_derivation.ecg_derivations.V4
+                    canales(4).derivation = ecg_derivation.ecg_derivations.V5
+                    canales(5).derivation = ecg_derivation.ecg_derivations.V6
             End Select
         End With
     End Sub
@@ -194,7 +206,7 @@ Public Module module_gui
 
             'texto indicador del nombre de la derivada
             Dim ft As New FormattedText(.channel_name, Globalization.CultureInfo.GetCultureInfo("en-us"),
-                                        FlowDirection.LeftToRight,
+                                        System.Windows.FlowDirection.LeftToRight,
                                         New Typeface("Consolas"),
                                         12 * dpmmX / 3.7795275590551185, .output_brush_text)
             Dim rect_texto As New Rect(.output_draw_area.Left + dpmmX * 6, .output_draw_area.Top + dpmmY * 1, ft.Width, ft.Height)
@@ -307,7 +319,7 @@ Public Module module_gui
                     ' of 300 give an offset of -200.
                     If (.output_autoOffsetY) Then .output_offset.Y = -(.output_max_y + .output_min_y) / 2
                     For i As Integer = 0 To cbCurva.count - 1
-                        cbCurva.buffer(i).Offset(0, channel.output_offset_y)
+                        cbCurva.buffer(i).Offset(0, channel.get_output_offset_y())
                     Next
                 End If
 
@@ -410,7 +422,7 @@ Public Module module_gui
                         ' The horizontal offset applied here is the same one
                         ' draw_channel_dynamicInfo adds to its marker lines, which keeps lines and
                         ' trace aligned.
-                        cbCurva.buffer(i).Offset(.output_offset.X, .output_offset_y)
+                        cbCurva.buffer(i).Offset(.output_offset.X, .get_output_offset_y())
                     Next
                 End If
 
