@@ -22,6 +22,8 @@ Public Class Localizer
 
         If cultura.Trim <> "" Then
             Threading.Thread.CurrentThread.CurrentUICulture = CultureInfo.GetCultureInfo(cultura)
+            ' Threads started later, such as the serial port's, build their texts in it too.
+            CultureInfo.DefaultThreadCurrentUICulture = CultureInfo.GetCultureInfo(cultura)
         End If
 
     End Sub

@@ -162,6 +162,7 @@ Module module_comm
 												Case &H9
 													module_log.log_add(loc.GetString("handshake_communication_ends"))
 													received_data.Clear()
+													closeLogFile = True
 
 												Case &H1
 													module_log.log_add(loc.GetString("downloading_patient_info"))
@@ -188,10 +189,10 @@ Module module_comm
 														' cut.
 														.number = String.Format("{0:D2}{1:D2}{2:D2}{3:D3}", frameData(25), frameData(23), frameData(24), BitConverter.ToInt16(frameData.ToArray(), 27))
 														.number = .number.Remove(.number.Count - 1, 1)
-														' The day used below is taken from characters 1-2 of
-														' that number, not from the received byte. If it is
-														' invalid, the Catch falls back to day 1.
-														frameData(19) = Val(.number.Substring(1, 2))
+														' The day used below is taken from the first two
+														' characters of that number, not from the received
+														' byte. If it is invalid, the Catch falls back to day 1.
+														frameData(19) = Val(.number.Substring(0, 2))
 														Try
 															.date_time = New DateTime(2000S + BitConverter.ToUInt16(frameData.ToArray(), 21), frameData(20), frameData(19), frameData(18), frameData(17), 0)
 														Catch ex As Exception

@@ -1067,6 +1067,8 @@ Public Module module_printer
             text_diagnosis_value.SetValue(Windows.Controls.Grid.RowProperty, 0)
             text_diagnosis_value.SetValue(Windows.Controls.Grid.ColumnProperty, 1)
             text_diagnosis_value.HorizontalAlignment = Windows.HorizontalAlignment.Left
+            .Children.Add(text_minnesota_value)
+            .Children.Add(text_diagnosis_value)
 
             Dim separator_line As New Line
             With separator_line
