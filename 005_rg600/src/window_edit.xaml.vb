@@ -11,6 +11,10 @@ Public Class EditStudyWindow
 
         ' Agregue cualquier inicialización después de la llamada a InitializeComponent().
         Me.Title = loc.GetString("menu_editar_estudio")
+        label_id.Content = loc.GetString("patient_id")
+        label_nombre_paciente.Content = loc.GetString("nombre_paciente")
+        label_diagnostico_profesional.Content = loc.GetString("diagnosis_profesional")
+        ok_button.Content = loc.GetString("ok")
         Me.DataContext = ViewModel
     End Sub
 

@@ -50,6 +50,7 @@ Class MainWindow
 
         ' Agregue cualquier inicialización después de la llamada a InitializeComponent().
         init(Me)
+        menu_editar_estudio.Header = loc.GetString("menu_editar_estudio")
         Me.Title = My.Application.Info.ProductName & " - v." & My.Application.Info.Version.ToString(3)
         log_listbox.ItemsSource = log_list
     End Sub
