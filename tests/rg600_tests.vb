@@ -98,6 +98,14 @@ Public Class rg600_tests
     End Sub
 
     <Theory>
+    <InlineData("es", "Archivos de texto (*.txt)|*.txt|Todos los archivos (*.*)|*.*")>
+    <InlineData("en", "Text files (*.txt)|*.txt|All files (*.*)|*.*")>
+    Public Sub strings_are_embedded_as_rg600_strings(culture As String, expected As String)
+        Dim manager As New Resources.ResourceManager("rg600.strings", GetType(registro).Assembly)
+        Assert.Equal(expected, manager.GetString("txt_files_filter", Globalization.CultureInfo.GetCultureInfo(culture)))
+    End Sub
+
+    <Theory>
     <InlineData(ecg_settings.GAIN_ENUM._2_5MM_MV, ecg.ecg_gain.ecg_gains.ECG_GAIN_X0_25)>
     <InlineData(ecg_settings.GAIN_ENUM._5MM_MV, ecg.ecg_gain.ecg_gains.ECG_GAIN_X0_5)>
     <InlineData(ecg_settings.GAIN_ENUM._10MM_MV, ecg.ecg_gain.ecg_gains.ECG_GAIN_X1)>
