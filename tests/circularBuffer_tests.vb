@@ -54,6 +54,37 @@ Public Class circularBuffer_tests
     End Sub
 
     <Fact>
+    Public Sub wrapped_buffer_after_removeFirst_and_resize()
+        Dim b As New circularBuffer(Of Double)(5)
+        b.addRange(New Double() {1, 2, 3, 4, 5, 6, 7})
+        b.removeFirst()
+        Assert.Equal(New Double() {4, 5, 6, 7}, b.toArray())
+        Dim p As New circularBuffer_point(3)
+        For i = 1 To 4
+            p.add(New Point(i, i))
+        Next
+        p.removeFirst()
+        Assert.Equal(New System.Drawing.PointF() {New System.Drawing.PointF(3, 3), New System.Drawing.PointF(4, 4)}, p.toArray_pointf())
+        Assert.Equal(New Integer() {3, 3, 4, 4}, p.toArray_int())
+        ' A new size loses every sample.
+        b.size = 2
+        b.add(9)
+        Assert.Equal(New Double() {9}, b.toArray())
+    End Sub
+
+    <Fact>
+    Public Sub escalar_autosize_keeps_the_last_sample()
+        Dim curva As New circularBuffer_point(20)
+        For i = 0 To 10
+            curva.add(New Point(i, i))
+        Next
+        Dim salida As New circularBuffer_point(20)
+        curva.escalar(New Rect(0, 0, 10, 10), New Rect(0, 0, 100, 100), 1, 1, salida)
+        Assert.Equal(11, salida.count)
+        Assert.Equal(99.0, salida.last_item.X, 3)
+    End Sub
+
+    <Fact>
     Public Sub moving_average_through_clone()
         ' ecg clones every filter once per lead, so the clone is what runs.
         Dim f = DirectCast(New filter_ma("ma", 4, 100).clone(), filter_ma)
@@ -114,6 +145,18 @@ Public Class circularBuffer_tests
     End Sub
 
     <Fact>
+    Public Sub index_list_setter_recomputes_the_order()
+        Dim f As New filter_derivada("d", New Integer() {0, 1}, New Double() {1, -1}, 1, 100)
+        f.index_list = New List(Of Integer) From {0, 3}
+        f.execute(doubles(1, 4, 9, 16, 25))
+        Assert.Equal(New Double() {0, 0, 0, 15}, f.salida.toArray())
+        Dim p As New filter_derivada_potencia("p", New Integer() {0, 1}, New Double() {1, -1}, 2, 1, 100)
+        p.index_list = New List(Of Integer) From {0, 3}
+        p.execute(doubles(1, 4, 9, 16, 25))
+        Assert.Equal(New Double() {0, 0, 0, 225}, p.salida.toArray())
+    End Sub
+
+    <Fact>
     Public Sub filter_none_passes_nothing()
         Dim f = New filter_none("none").clone()
         Assert.Equal("none", f.name)
@@ -143,6 +186,19 @@ Public Class circularBuffer_tests
             bajada.add(-i)
         Next
         Assert.Equal(-64.0F, f.EncontrarFlancos(bajada, 9))
+    End Sub
+
+    <Fact>
+    Public Sub derivada_step_refuses_zero_and_takes_a_new_step()
+        Dim f As New filter_ma("host", 1, 100)
+        Dim x As New circularBuffer(Of Int16)(10)
+        x.addRange(New Int16() {1, 4, 9, 16, 25, 36})
+        f.derivadaDeltaPuntos = 0
+        f.derivadaDeltaPuntos2 = 0
+        Assert.Equal(20.0F, f.Derivar(x, 5))
+        Assert.Equal(4, CInt(f.derivadaDeltaPuntos2))
+        f.derivadaDeltaPuntos = 3
+        Assert.Equal(27.0F, f.Derivar(x, 5))
     End Sub
 
 End Class

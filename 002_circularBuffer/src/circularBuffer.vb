@@ -70,6 +70,7 @@ Public Class circularBuffer(Of T)
                 ' samples are lost.
                 ReDim buffer(0 To (_size - 1))
                 _index = 0
+                _count = 0
                 'podemos seguir usando la propiedad count para
                 'ver cuantos elementos tiene el array.
             End If
@@ -265,9 +266,9 @@ Public Class circularBuffer(Of T)
             id = id - _size
         End If
 
-        ' When full, the oldest sample sits at _index, so the copy is split: size 5, _index 2
+        ' When the samples run past the end of the array the copy is split: size 5, _index 2
         ' copies slots 2 to 4 and then 0 to 1.
-        If count >= _size Then
+        If count + id >= _size Then
             Array.Copy(Me.buffer, id, matriz, 0, Me._size - id)
             Array.Copy(Me.buffer, 0, matriz, (Me._size - id), (count - Me._size + id))
 

@@ -65,7 +65,7 @@ Public Class circularBuffer_point
             Case modosHorizontal.AUTOSIZE
 
                 ri_Delta_longitud = input_rect.Width
-                ro_width = output_rect.Width
+                ro_width = output_rect.Width - 1
             Case modosHorizontal.FIXED
                 ri_Delta_longitud = input_rect.Width
 
@@ -293,7 +293,7 @@ Public Class circularBuffer_point
 
         If primero >= _size Then primero -= _size
 
-        If Me.count >= _size Then
+        If primero + _count >= _size Then
             For i As Integer = primero To _size - 1
 
                 resultado(i - primero) = New System.Drawing.PointF(buffer(i).X, buffer(i).Y)
@@ -337,7 +337,7 @@ Public Class circularBuffer_point
 
         If primero >= _size Then primero -= _size
 
-        If Me.count >= _size Then
+        If primero + _count >= _size Then
             For i As Integer = primero To _size - 1
 
                 resultado((i - primero) * 2) = buffer(i).X

@@ -29,7 +29,7 @@ Public MustInherit Class filter
             Return m_derivadaDeltaPuntos
         End Get
         Set(value As UShort)
-            If m_derivadaDeltaPuntos > 0 Then m_derivadaDeltaPuntos = value
+            If value > 0 Then m_derivadaDeltaPuntos = value
         End Set
     End Property
     Public Property derivadaDeltaPuntos2 As UShort
@@ -37,7 +37,7 @@ Public MustInherit Class filter
             Return m_derivadaDeltaPuntos2
         End Get
         Set(value As UShort)
-            If m_derivadaDeltaPuntos2 > 0 Then m_derivadaDeltaPuntos2 = value
+            If value > 0 Then m_derivadaDeltaPuntos2 = value
         End Set
     End Property
 #End Region

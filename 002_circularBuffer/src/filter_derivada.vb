@@ -66,9 +66,10 @@ Public Class filter_derivada
             Return lista
         End Get
         Set(value As List(Of Integer))
-            ' _order is computed only in the constructor; this setter leaves it as it was.
+            _order = 0
             _index_list.Clear()
             For i As Integer = 0 To (value.Count - 1)
+                If value(i) > _order Then _order = value(i)
                 _index_list.Add(value(i))
             Next
 
