@@ -3,10 +3,10 @@ Imports ecg
 
 Public Class ecg_tests
 
-    ' Synthetic 500 Hz, 75 bpm ECG: one beat every 400 samples, R at sample 200 of each beat with a
-    ' Q dip 12 samples before and an S dip 12 samples after. Lead I is half of lead II.
-    Private Function muestra(n As Integer, Optional ganancia As Double = 1) As strECGPoint(Of UShort)
-        Dim t As Double = (n Mod 400) - 200
+    ' Synthetic 500 Hz ECG, 75 bpm by default: one beat every periodo samples, R in the middle of
+    ' each beat with a Q dip 12 samples before and an S dip 12 samples after. Lead I is half of lead II.
+    Private Function muestra(n As Integer, Optional ganancia As Double = 1, Optional periodo As Integer = 400) As strECGPoint(Of UShort)
+        Dim t As Double = (n Mod periodo) - periodo \ 2
         Dim mv As Double = ganancia * (1.5 * Math.Exp(-(t / 6) ^ 2) - 0.3 * Math.Exp(-((t + 12) / 5) ^ 2) - 0.5 * Math.Exp(-((t - 12) / 5) ^ 2))
         Dim p As New strECGPoint(Of UShort)
         For Each d In p.channels.Keys.ToArray
@@ -52,10 +52,11 @@ Public Class ecg_tests
         Dim qrs As Integer = 0
         AddHandler e.new_qrs, Sub() qrs += 1
         For n = 0 To 19999
-            e.add8CHPoint_online(muestra(n))
+            e.add8CHPoint_online(muestra(n, , 150))
         Next
-        Assert.Equal(75, e.bpm)
-        Assert.Equal(10, qrs)
+        ' 150 samples between beats at 500 Hz; one sample more would read 199.
+        Assert.Equal(200, e.bpm)
+        Assert.Equal(27, qrs)
     End Sub
 
     <Fact>
@@ -66,6 +67,7 @@ Public Class ecg_tests
         For Each c In e.ecg_analysis.complexes(ecg_derivation.ecg_derivations.II).data
             Assert.True(c.point_Q < c.point_R AndAlso c.point_R < c.point_S)
         Next
+        Assert.All(e.ecg_analysis.complexes(ecg_derivation.ecg_derivations.II).data.Skip(2), Sub(c) Assert.Equal(400, c.R_R_distance_points))
         e.fuerzaBusquedaR()
         Assert.Equal(latidos, puntos_R(e))
     End Sub

@@ -557,7 +557,7 @@ Public Class ecg_analysis
                             time_without_reading = counter / 2
                         End If
 
-                        counter = 1
+                        counter = 0
                         Return True
                     End If
 
@@ -640,7 +640,7 @@ Public Class ecg_analysis
                                 add_PK_single_lead(derivacion, index)
                                 complexes(derivacion).Add_IndexOf_R(index, counter)
                             End If
-                            counter = 1
+                            counter = 0
                         End If
                     End If
 
