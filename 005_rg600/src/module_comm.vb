@@ -237,7 +237,7 @@ Module module_comm
 														.notch_filter_enabled = frameData(21)
 														.notch_filter_frequency = frameData(22)
 														r.registro_updated()
-														module_log.log_add(String.Format(loc.GetString("ecg_settings"), loc.GetString(System.Enum.GetName(GetType(ecg_settings.GAIN_ENUM), .gain)), loc.GetString(System.Enum.GetName(GetType(ecg_settings.BASELINE_FILTER_ENUM), .baseline_filter)), loc.GetString(System.Enum.GetName(GetType(ecg_settings.EMG_FILTER_ENUM), .emg_fiter)), .lowpass_filter, loc.GetString(System.Enum.GetName(GetType(ecg_settings.NOTCH_FILTER_ENABLED_ENUM), .notch_filter_enabled)), .notch_filter_frequency))
+														module_log.log_add(String.Format(loc.GetString("ecg_settings"), loc.GetString(System.Enum.GetName(GetType(ecg_settings.GAIN_ENUM), .gain)), loc.GetString(System.Enum.GetName(GetType(ecg_settings.BASELINE_FILTER_ENUM), .baseline_filter)), loc.GetString(System.Enum.GetName(GetType(ecg_settings.EMG_FILTER_ENUM), .emg_fiter)), loc.GetString(System.Enum.GetName(GetType(ecg_settings.LOWPASS_FILTER_ENUM), .lowpass_filter)), loc.GetString(System.Enum.GetName(GetType(ecg_settings.NOTCH_FILTER_ENABLED_ENUM), .notch_filter_enabled)), .notch_filter_frequency))
 													End With
 
 												Case &H5
@@ -308,6 +308,7 @@ Module module_comm
 
 									If closeLogFile = True Then
 										log_file.Close()
+										log_file = Nothing
 										closeLogFile = False
 									End If
 								End If
