@@ -50,7 +50,21 @@ Class MainWindow
 
         ' Agregue cualquier inicialización después de la llamada a InitializeComponent().
         init(Me)
+        menu_archivo.Header = loc.GetString("menu_file")
+        menu_exportar_log.Header = loc.GetString("menu_exportar_log")
+        menu_importar_log.Header = loc.GetString("menu_importar_log")
+        menu_abrir_log.Header = loc.GetString("menu_abrir_carpeta_log")
+        menu_quit.Header = loc.GetString("menu_quit")
+        menu_comunicaciones.Header = loc.GetString("menu_comm")
+        menu_puertos_refrescar.Header = loc.GetString("menu_ports_refresh")
+        menu_puertos_nohay.Header = loc.GetString("menu_ports_no_ports")
+        menu_puerto_conectar.Header = loc.GetString("menu_port_open")
+        menu_puerto_desconectar.Header = loc.GetString("menu_port_close")
+        menu_editar.Header = loc.GetString("menu_edit")
         menu_editar_estudio.Header = loc.GetString("menu_editar_estudio")
+        menu_imprimir.Header = loc.GetString("menu_imprimir")
+        log_clear_button.Content = loc.GetString("limpiar_log")
+        estudios_clear_button.Content = loc.GetString("limpiar_estudios")
         Me.Title = My.Application.Info.ProductName & " - v." & My.Application.Info.Version.ToString(3)
         log_listbox.ItemsSource = log_list
     End Sub
