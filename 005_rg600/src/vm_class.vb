@@ -404,6 +404,7 @@ Public Class vm_class
 		End Get
 		Set(value As String)
 			estudio_impresion.record_info.nombre = value
+			estudio_impresion.registro_updated()
 		End Set
 	End Property
 
