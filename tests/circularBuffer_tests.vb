@@ -90,7 +90,7 @@ Public Class circularBuffer_tests
         Dim f = DirectCast(New filter_ma("ma", 4, 100).clone(), filter_ma)
         Assert.Equal("ma", f.name)
         Assert.Equal(8.0, f.execute(doubles(8, 8, 8, 8, 8, 8)))
-        Assert.Equal(New Double() {2, 4, 6, 8, 8}, f.salida.toArray())
+        Assert.Equal(New Double() {2, 4, 6, 8, 8, 8}, f.salida.toArray())
         Assert.Equal(4.0, f.execute(doubles(8, 8, 8), 1))
     End Sub
 
@@ -107,12 +107,21 @@ Public Class circularBuffer_tests
         Dim x As New circularBuffer(Of Single)(10)
         x.addRange(New Single() {2, 4, 6, 0})
         Dim f = cascada()
-        Assert.Equal(4.4, f.execute(x), 6)
-        ' Block mode leaves out each stage's newest input: 3 outputs in stage 1, 2 in stage 2.
-        Assert.Equal(3, f.etapas(0).salida.count)
-        Assert.Equal(8.51, f.etapas(0).salida(2), 6)
-        Assert.Equal(2, f.salida.count)
+        Assert.Equal(16.014, f.execute(x), 6)
+        ' Every input sample gets an output in every stage.
+        Assert.Equal(4, f.etapas(0).salida.count)
+        Assert.Equal(10.659, f.etapas(0).salida(3), 6)
+        Assert.Equal(4, f.salida.count)
         Assert.Equal(1.0, f.salida(0), 6)
+    End Sub
+
+    <Fact>
+    Public Sub iir_block_mode_keeps_the_feedback_once_salida_is_full()
+        ' y[n] = x[n] + 0.5 y[n-1] with room for 3 outputs: the last ones must match point mode.
+        Dim etapa As New filter_iir_stage(New Double() {1}, New Double() {1, -0.5}, 3, 1)
+        Dim x = doubles(1, 1, 1, 1, 1, 1)
+        Assert.Equal(1.96875, etapa.execute(x), 6)
+        Assert.Equal(New Double() {1.875, 1.9375, 1.96875}, etapa.salida.toArray())
     End Sub
 
     <Fact>
@@ -131,8 +140,8 @@ Public Class circularBuffer_tests
         Dim f As New filter_derivada("d", New Integer() {0, 1}, New Double() {1, -1}, 2, 100)
         Dim x = doubles(1, 4, 9, 16, 25)
         ' salida holds the differences before the gain; the return value is scaled.
-        Assert.Equal(14.0, f.execute(x))
-        Assert.Equal(New Double() {0, 3, 5, 7}, f.salida.toArray())
+        Assert.Equal(18.0, f.execute(x))
+        Assert.Equal(New Double() {0, 3, 5, 7, 9}, f.salida.toArray())
         Assert.Equal(18.0, f.execute(x, 4))
         Assert.Equal(9.0, f.salida.last_item)
     End Sub
@@ -140,8 +149,8 @@ Public Class circularBuffer_tests
     <Fact>
     Public Sub derivative_power_block()
         Dim f As New filter_derivada_potencia("p", New Integer() {0, 2}, New Double() {1, -1}, 2, 0.5, 100)
-        Assert.Equal(72.0, f.execute(doubles(1, 4, 9, 16, 25)))
-        Assert.Equal(New Double() {0, 0, 64, 144}, f.salida.toArray())
+        Assert.Equal(128.0, f.execute(doubles(1, 4, 9, 16, 25)))
+        Assert.Equal(New Double() {0, 0, 64, 144, 256}, f.salida.toArray())
     End Sub
 
     <Fact>
@@ -149,11 +158,11 @@ Public Class circularBuffer_tests
         Dim f As New filter_derivada("d", New Integer() {0, 1}, New Double() {1, -1}, 1, 100)
         f.index_list = New List(Of Integer) From {0, 3}
         f.execute(doubles(1, 4, 9, 16, 25))
-        Assert.Equal(New Double() {0, 0, 0, 15}, f.salida.toArray())
+        Assert.Equal(New Double() {0, 0, 0, 15, 21}, f.salida.toArray())
         Dim p As New filter_derivada_potencia("p", New Integer() {0, 1}, New Double() {1, -1}, 2, 1, 100)
         p.index_list = New List(Of Integer) From {0, 3}
         p.execute(doubles(1, 4, 9, 16, 25))
-        Assert.Equal(New Double() {0, 0, 0, 225}, p.salida.toArray())
+        Assert.Equal(New Double() {0, 0, 0, 225, 441}, p.salida.toArray())
     End Sub
 
     <Fact>
@@ -170,8 +179,8 @@ Public Class circularBuffer_tests
         Dim x As New circularBuffer(Of Int16)(10)
         x.addRange(New Int16() {1, 4, 9, 16, 25, 36})
         ' Step 2: x[n] - x[n-2], 0 for the first two samples.
-        Assert.Equal(16.0F, f.Derivar(x))
-        Assert.Equal(New Double() {0, 0, 8, 12, 16}, f.salida.toArray())
+        Assert.Equal(20.0F, f.Derivar(x))
+        Assert.Equal(New Double() {0, 0, 8, 12, 16, 20}, f.salida.toArray())
         Assert.Equal(20.0F, f.Derivar(x, 5))
 
         Dim rampa As New circularBuffer(Of Single)(20)
@@ -180,7 +189,7 @@ Public Class circularBuffer_tests
         Next
         ' Four differences of 2 sum to 8, squared to 64; points before 6 give 0.
         Assert.Equal(64.0F, f.EncontrarFlancos(rampa))
-        Assert.Equal(New Double() {0, 0, 0, 0, 0, 0, 64, 64, 64}, f.salida.toArray())
+        Assert.Equal(New Double() {0, 0, 0, 0, 0, 0, 64, 64, 64, 64}, f.salida.toArray())
         Dim bajada As New circularBuffer(Of Single)(20)
         For i = 0 To 9
             bajada.add(-i)

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Base for filters that write into salida. Derivar, DerivarCuadradoConSigno and EncontrarFlancos
-''' share one pattern. When punto &lt; 0, salida is rebuilt from all of entrada except its last
-''' sample. Otherwise one result for sample punto is appended.
+''' share one pattern. When punto &lt; 0, salida is rebuilt from all of entrada. Otherwise one
+''' result for sample punto is appended.
 ''' </summary>
 Public MustInherit Class filter
 #Region "variables"
@@ -95,7 +95,7 @@ Public MustInherit Class filter
         If punto < 0 Then
 
             salida.clear()
-            For i As Integer = 0 To entrada.count - 1 - 1
+            For i As Integer = 0 To entrada.count - 1
 
                 resultado = 0
                 ' The first d samples have no earlier partner, so they give 0.
@@ -127,7 +127,7 @@ Public MustInherit Class filter
         If punto < 0 Then
 
             salida.clear()
-            For i As Integer = 0 To entrada.count - 1 - 1
+            For i As Integer = 0 To entrada.count - 1
 
                 resultado = 0
                 If i >= m_derivadaDeltaPuntos Then
@@ -179,7 +179,7 @@ Public MustInherit Class filter
 
         If punto < 0 Then
             salida.clear()
-            For i As Integer = 0 To entrada.count - 1 - 1
+            For i As Integer = 0 To entrada.count - 1
                 resultado_flanco = _encontrarFlancos(entrada, i)
 
                 salida.add(resultado_flanco)

@@ -159,9 +159,7 @@ Public Class filter_derivada
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Overrides Function execute(ByRef entrada As circularBuffer(Of Double), Optional ByVal punto As Integer = -1) As Double
-        ' Declared Single, so each sum is rounded to single precision although the inputs and
-        ' gains are Double.
-        Dim resultado As Single
+        Dim resultado As Double
 
         'si se pasa un entero negativo se toma que se desea procesar en bloque
         'toda la señal. En caso de que sólo se quiera procesar un valor
@@ -171,7 +169,7 @@ Public Class filter_derivada
             salida.clear()
             'estamos en bloque
             'para toda la longitud de la señal
-            For j As Integer = 0 To (entrada.count - 1 - 1)
+            For j As Integer = 0 To (entrada.count - 1)
                 'si se esta realizando en un solo punto basta pasar ese punto
                 'a la señal
                 resultado = 0.0
@@ -183,8 +181,8 @@ Public Class filter_derivada
                     Next
                 End If
                 ' salida stores the value before _ganancia is applied; only the returned value is
-                ' scaled. In block mode j runs from 0 to count - 2, so salida gets count - 1
-                ' values and the return is the last of them.
+                ' scaled. In block mode j runs from 0 to count - 1, so salida gets count values
+                ' and the return is the last of them.
                 salida.add(resultado)
             Next
         Else
@@ -203,8 +201,7 @@ Public Class filter_derivada
         'la ganancia adicional del filtro es opcional
         resultado *= Me._ganancia
 
-        ' In block mode, if entrada has fewer than two samples the loop does not run and 0 is
-        ' returned.
+        ' In block mode, if entrada is empty the loop does not run and 0 is returned.
         Return resultado
 
     End Function

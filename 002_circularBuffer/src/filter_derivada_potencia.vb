@@ -169,8 +169,7 @@ Public Class filter_derivada_potencia
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Overrides Function execute(ByRef entrada As circularBuffer(Of Double), Optional ByVal punto As Integer = -1) As Double
-        ' Declared Single, so sums and powers are rounded to single precision.
-        Dim resultado As Single
+        Dim resultado As Double
 
         'si se pasa un entero negativo se toma que se desea procesar en bloque
         'toda la señal. En caso de que sólo se quiera procesar un valor
@@ -180,7 +179,7 @@ Public Class filter_derivada_potencia
             salida.clear()
             'estamos en bloque
             'para toda la longitud de la señal
-            For j As Integer = 0 To (entrada.count - 1 - 1)
+            For j As Integer = 0 To (entrada.count - 1)
                 'si se esta realizando en un solo punto basta pasar ese punto
                 'a la señal
                 resultado = 0.0
@@ -192,9 +191,8 @@ Public Class filter_derivada_potencia
                     Next
                 End If
 
-                ' ^ computes in Double and the result is narrowed back to Single. Below _order the
-                ' sum is 0, and 0 ^ _potencia is 0 for a positive power, 1 for zero and infinity
-                ' for a negative one. A negative sum with a fractional power gives NaN. Example:
+                ' Below _order the sum is 0, and 0 ^ _potencia is 0 for a positive power, 1 for
+                ' zero and infinity for a negative one. A negative sum with a fractional power gives NaN. Example:
                 ' sum -2, potencia 2 gives 4.
                 resultado = resultado ^ _potencia
 
@@ -222,7 +220,7 @@ Public Class filter_derivada_potencia
         resultado *= Me._ganancia
 
         ' The power is applied before _ganancia, so the gain scales the powered value. In block
-        ' mode, fewer than two samples leave the loop unrun and 0 is returned.
+        ' mode, an empty entrada leaves the loop unrun and 0 is returned.
         Return resultado
 
     End Function

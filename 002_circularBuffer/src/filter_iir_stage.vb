@@ -146,9 +146,7 @@ Public Class filter_iir_stage
         If puntoEntrada < 0 Then
             'QUEEEEEEE?????
             salida.clear()
-            ' Stops one sample before the end of entrada, so the newest sample gets no output in
-            ' this mode.
-            For i As Integer = 0 To entrada.count - 1 - 1
+            For i As Integer = 0 To entrada.count - 1
 
                 'dato del buffer de entrada antes del filtrado
                 If orden < 0 Then
@@ -177,12 +175,12 @@ Public Class filter_iir_stage
                     Next
                     '<- dos movimientos
                     For filtro_den_indice As Integer = 1 To _coef_den.Count - 1
-                        ' The feedback value y[i-k] is read at the same index as the input. The
-                        ' loop stops once that index is below 0 or not held in salida.
-                        If (i >= filtro_den_indice And (i - filtro_den_indice) < salida.count) = False Then
+                        ' y[i-k] is read relative to salida.count, where the new output will land
+                        ' once salida has been trimmed. The loop stops before index 0.
+                        If (salida.count >= filtro_den_indice And (salida.count - filtro_den_indice) < salida.count) = False Then
                             Exit For
                         End If
-                        dato = salida(i - filtro_den_indice)
+                        dato = salida(salida.count - filtro_den_indice)
                         dato *= _coef_den(filtro_den_indice)
                         'La ganancia solo se aplica una vez (en la parte de coeficientes del numerador)
                         salida_despues_retardo -= dato
@@ -263,7 +261,7 @@ Salir_OK:
         If puntoEntrada < 0 Then
             'QUEEEEEEE?????
             salida.clear()
-            For i As Integer = 0 To entrada.count - 1 - 1
+            For i As Integer = 0 To entrada.count - 1
 
                 'dato del buffer de entrada antes del filtrado
                 If orden < 0 Then
@@ -288,10 +286,10 @@ Salir_OK:
                     Next
                     '<- dos movimientos
                     For filtro_den_indice As Integer = 1 To _coef_den.Count - 1
-                        If (i >= filtro_den_indice And (i - filtro_den_indice) < salida.count) = False Then
+                        If (salida.count >= filtro_den_indice And (salida.count - filtro_den_indice) < salida.count) = False Then
                             Exit For
                         End If
-                        dato = salida(i - filtro_den_indice)
+                        dato = salida(salida.count - filtro_den_indice)
                         dato *= _coef_den(filtro_den_indice)
                         'La ganancia solo se aplica una vez (en la parte de coeficientes del numerador)
                         salida_despues_retardo -= dato
@@ -362,7 +360,7 @@ Salir_OK:
         If puntoEntrada < 0 Then
             'QUEEEEEEE?????
             salida.clear()
-            For i As Integer = 0 To entrada.count - 1 - 1
+            For i As Integer = 0 To entrada.count - 1
 
                 'dato del buffer de entrada antes del filtrado
                 If orden < 0 Then
@@ -387,10 +385,10 @@ Salir_OK:
                     Next
                     '<- dos movimientos
                     For filtro_den_indice As Integer = 1 To _coef_den.Count - 1
-                        If (i >= filtro_den_indice And (i - filtro_den_indice) < salida.count) = False Then
+                        If (salida.count >= filtro_den_indice And (salida.count - filtro_den_indice) < salida.count) = False Then
                             Exit For
                         End If
-                        dato = salida(i - filtro_den_indice)
+                        dato = salida(salida.count - filtro_den_indice)
                         dato *= _coef_den(filtro_den_indice)
                         'La ganancia solo se aplica una vez (en la parte de coeficientes del numerador)
                         salida_despues_retardo -= dato
@@ -462,7 +460,7 @@ Salir_OK:
 
             'QUEEEEEEE?????
             salida.clear()
-            For i As Integer = 0 To entrada.count - 1 - 1
+            For i As Integer = 0 To entrada.count - 1
 
                 'dato del buffer de entrada antes del filtrado
                 If orden < 0 Then
@@ -487,10 +485,10 @@ Salir_OK:
                     Next
                     '<- dos movimientos
                     For filtro_den_indice As Integer = 1 To _coef_den.Count - 1
-                        If (i >= filtro_den_indice And (i - filtro_den_indice) < salida.count) = False Then
+                        If (salida.count >= filtro_den_indice And (salida.count - filtro_den_indice) < salida.count) = False Then
                             Exit For
                         End If
-                        dato = salida(i - filtro_den_indice)
+                        dato = salida(salida.count - filtro_den_indice)
                         dato *= _coef_den(filtro_den_indice)
                         'La ganancia solo se aplica una vez (en la parte de coeficientes del numerador)
                         salida_despues_retardo -= dato

@@ -50,7 +50,7 @@ Public Class filter_ma
         Return 0
     End Function
     Public Overloads Overrides Function execute(ByRef entrada As circularBuffer(Of Double), Optional punto As Integer = -1) As Double
-        Dim resultado As Single
+        Dim resultado As Double
         Dim en As Integer
         'cálculo de media móvil
         If punto < 0 Then
@@ -60,7 +60,7 @@ Public Class filter_ma
             If en > entrada.count Then
                 en = entrada.count
             End If
-            For i As Integer = 0 To entrada.count - 1 - 1
+            For i As Integer = 0 To entrada.count - 1
 
                 resultado = 0
                 For j As Integer = 0 To en - 1
