@@ -115,8 +115,8 @@ Public Shared Sub gdi_draw_grid_mm(ByVal wb As System.Windows.Media.Imaging.Writ
     Dim gridVertical As Single
     ' Pixels divided by dots per millimetre gives millimetres. For example, 960 px at 96 dpi is
     ' 960 / 3.78 = 254 mm.
-    Dim heightmm As Single = CSng(height / (dpiX / 25.4))
-    Dim widthmm As Single = CSng(width / (dpiY / 25.4))
+    Dim heightmm As Single = CSng(height / (dpiY / 25.4))
+    Dim widthmm As Single = CSng(width / (dpiX / 25.4))
 
     ' A zero or negative spacing would give an infinite or negative division count. It is replaced
     ' by 1 mm.
@@ -204,8 +204,8 @@ Public Shared Sub draw_grid_mm(ByVal c As System.Windows.Media.DrawingContext, B
 
     Dim gridHorizontal As Single
     Dim gridVertical As Single
-    Dim heightmm As Single = CSng(height / (dpiX / 25.4))
-    Dim widthmm As Single = CSng(width / (dpiY / 25.4))
+    Dim heightmm As Single = CSng(height / (dpiY / 25.4))
+    Dim widthmm As Single = CSng(width / (dpiX / 25.4))
 
     If (gridHorizontal_mm <= 0) Then
         'invalid grid specified, fall back to something sane:
@@ -292,8 +292,8 @@ Public Sub draw_grid_fixed(ByVal c As System.Windows.Media.DrawingContext, ByVal
 
     'horizontal subgrid
     sg = subgridHorizontal_cnt * gridHorizontal
-    ' A count of zero or less on either factor skips this subgrid.
-    If sg > 0 Then
+    ' A count of zero or less on either factor, or a zero height, skips this subgrid.
+    If sg > 0 And targetRectangle.Height > 0 Then
         For q As Double = targetRectangle.Top To targetRectangle.Bottom Step (targetRectangle.Height) / sg
             c.DrawLine(subGridPen, New Windows.Point(targetRectangle.Left, q), New Windows.Point(targetRectangle.Right, q))
         Next
@@ -301,20 +301,20 @@ Public Sub draw_grid_fixed(ByVal c As System.Windows.Media.DrawingContext, ByVal
 
     'vertical subgrid
     sg = subgridVertical_cnt * gridVertical
-    If sg > 0 Then
+    If sg > 0 And targetRectangle.Width > 0 Then
         For q As Double = targetRectangle.Left To targetRectangle.Right Step (targetRectangle.Width) / sg
             c.DrawLine(subGridPen, New Windows.Point(q, targetRectangle.Top), New Windows.Point(q, targetRectangle.Bottom))
         Next
     End If
 
     'draw maingrid  
-    If gridHorizontal > 0 Then
+    If gridHorizontal > 0 And targetRectangle.Height > 0 Then
         For y As Double = targetRectangle.Top To targetRectangle.Bottom Step (targetRectangle.Height) / gridHorizontal
             c.DrawLine(gridPen, New Windows.Point(targetRectangle.Left, y), New Windows.Point(targetRectangle.Right, y))
         Next
     End If
 
-    If gridVertical > 0 Then
+    If gridVertical > 0 And targetRectangle.Width > 0 Then
         For i As Double = targetRectangle.Left To targetRectangle.Right Step (targetRectangle.Width) / gridVertical
             c.DrawLine(gridPen, New Windows.Point(i, targetRectangle.Top), New Windows.Point(i, targetRectangle.Bottom))
         Next
@@ -666,6 +666,7 @@ Public Shared Sub CurvaToCanvas(ByVal g As Graphics, ByRef puntos() As PointF, B
                         ' a side equal to the pen width.
                         g.FillRectangle(SolidBrush, New RectangleF(p, New SizeF(pen.Width, pen.Width)))
                     Next
+                    SolidBrush.Dispose()
             End Select
         Catch ex As Exception
 
