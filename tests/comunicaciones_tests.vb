@@ -80,6 +80,8 @@ Public Class comunicaciones_tests
         p.processNewData(Encoding.ASCII.GetBytes("B0A" & vbLf & "B0"), 6)
         p.processNewData(Encoding.ASCII.GetBytes("N" & vbLf), 2)
         Assert.Equal({"B0A" & vbLf, "B0N" & vbLf}, frames)
+        ' Two 7-bit bytes past 255 read whole.
+        Assert.Equal(300US, protocolo_ascii.extraeBYTE(New Byte() {2, 44}, 0S))
     End Sub
 
     <Fact>

@@ -279,10 +279,11 @@ Public Class WeatherStationWh1081
                 ' start.
                 Me.readCommand_step += 1
 
+                ' Addresses are 16-bit, so a block read from the last record slot wraps to 0.
                 If Me.readCommand_step <= 4 Then
                     For cnt As Integer = 1 To 8
                         If Me.tempMemory_readed Then
-                            Me.memory(Me.readAddress + cnt - 1) = data(cnt - 1)
+                            Me.memory((Me.readAddress + cnt - 1) And &HFFFF) = data(cnt - 1)
                         Else
                             Me.tempMemory(cnt - 1 + (Me.readCommand_step - 1) * 8) = data(cnt - 1)
                         End If
@@ -301,7 +302,7 @@ Public Class WeatherStationWh1081
                 Else
                     For cnt As Integer = 0 To 31
                         ' Any mismatch restarts this block with a fresh first pass.
-                        If Me.memory(Me.readAddress - 32 + cnt) <> Me.tempMemory(cnt) Then
+                        If Me.memory((Me.readAddress - 32 + cnt) And &HFFFF) <> Me.tempMemory(cnt) Then
                             Dim l As Boolean
                             l = Me.readData_32bytes(Me.readAddress - 32, True, Me.readAddress_to)
                             Return True

@@ -171,7 +171,7 @@ Public Class binario7bits
     ''' <summary>
     ''' b0*128 + b1, for example 0x01, 0x05 gives 133. Advances i by 2.
     ''' </summary>
-    Public Shared Function extraeBYTE(ByRef buffer As Byte(), ByRef i As Int16) As Byte
+    Public Shared Function extraeBYTE(ByRef buffer As Byte(), ByRef i As Int16) As UInt16
         Dim temp As Single = buffer(i) * 128
         Dim temp2 As Single = buffer(i + 1)
         Dim valor As Single = temp + temp2

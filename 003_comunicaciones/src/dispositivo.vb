@@ -32,7 +32,9 @@ Public MustInherit Class dispositivo
     ''' </summary>
     Public Sub New(ByRef _uiParent As Window)
         uiThreadParent = _uiParent
-        dispositivos.Add(Me)
+        SyncLock dispositivos
+            dispositivos.Add(Me)
+        End SyncLock
     End Sub
 
 #Region "data available"
@@ -287,11 +289,11 @@ Public MustInherit Class dispositivo
         End If
 
         ' Passing Nothing keeps the previous lastSentBuffer, which sendRetryLastBuffer relies on.
-        ' Otherwise the bytes are copied so the caller can reuse its array.
+        ' Otherwise the count bytes from offset are copied so the caller can reuse its array.
         If buffer IsNot Nothing Then
             Me.lastSentBuffer.Clear()
             For i As Integer = 0 To count - 1
-                Me.lastSentBuffer.Add(buffer(i))
+                Me.lastSentBuffer.Add(buffer(offset + i))
             Next i
         Else
             count = Me.lastSentBuffer.Count
@@ -306,7 +308,7 @@ Public MustInherit Class dispositivo
                 ' The timeout is armed only when the port is open. Otherwise it is cleared and the
                 ' data stays in lastSentBuffer.
                 Me._timeoutTime = timeoutTime
-                Return Me.port.transmit(Me.lastSentBuffer.ToArray(), offset, count)
+                Return Me.port.transmit(Me.lastSentBuffer.ToArray(), 0, count)
             Case Else
                 'No está conectado, Apago el timeout
                 'Dejo la data en el buffer lastSentBuffer por las dudas
@@ -447,8 +449,13 @@ Public MustInherit Class dispositivo
     End Sub
 
     Private Shared Sub timerTick_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timerTick.Elapsed
-
-        For Each d In dispositivos
+        ' The timer thread walks a copy, so a device added meanwhile on the UI thread waits for
+        ' the next tick.
+        Dim lista() As dispositivo
+        SyncLock dispositivos
+            lista = dispositivos.ToArray()
+        End SyncLock
+        For Each d In lista
             If d._timeoutTime > 0 Then
                 ' The timeout is counted down by the timer interval. Example: 250 goes 150, 50,
                 ' -50, so Timeout fires on the third tick, about 300 ms after sending. The value

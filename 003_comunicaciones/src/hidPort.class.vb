@@ -101,12 +101,12 @@ Public Class hidPort
                 Dim l As New List(Of Byte)
 
                 l.Add(0) ' el primer byte es siempre cero, si no quicky lo ignora
-                ' CByte throws OverflowException when count is above 255. The whole buffer is
-                ' appended regardless of offset and count.
+                ' CByte throws OverflowException when count is above 255. Only the count bytes
+                ' from offset are appended.
                 If _addLenAtStart Then
                     l.Add(CByte(count))
                 End If
-                l.AddRange(buffer)
+                l.AddRange(buffer.Skip(offset).Take(count))
 
                 comunicaciones.hidDevice._usbhid.worker.Write(_hidDevice.information, l.ToArray)
                 Return True

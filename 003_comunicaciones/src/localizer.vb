@@ -2,8 +2,7 @@ Imports System.Globalization
 Imports System.Reflection
 Imports System.Resources
 ''' <summary>
-''' Lookups by key use the current UI culture, while the listings below read the resource set
-''' for CurrentCulture.
+''' Lookups by key and the listings below both use the current UI culture.
 ''' </summary>
 Public Class localizer
     Private manager As ResourceManager
@@ -29,7 +28,7 @@ Public Class localizer
     Public Function GetStringsValues() As String()
         ' Loads the set if needed and falls back to parent cultures when the current one has
         ' none.
-        Dim enumerator As Collections.IDictionaryEnumerator = Me.manager.GetResourceSet(CultureInfo.CurrentCulture, True, True).GetEnumerator()
+        Dim enumerator As Collections.IDictionaryEnumerator = Me.manager.GetResourceSet(CultureInfo.CurrentUICulture, True, True).GetEnumerator()
         Dim list As New Collections.Generic.List(Of String)()
         While enumerator.MoveNext()
             list.Add(CStr(enumerator.Value))
@@ -38,7 +37,7 @@ Public Class localizer
     End Function
 
     Public Function GetStringsKeysAndValues() As KeyValuePair(Of String, String)()
-        Dim enumerator As Collections.IDictionaryEnumerator = Me.manager.GetResourceSet(CultureInfo.CurrentCulture, True, True).GetEnumerator()
+        Dim enumerator As Collections.IDictionaryEnumerator = Me.manager.GetResourceSet(CultureInfo.CurrentUICulture, True, True).GetEnumerator()
         Dim list As New Collections.Generic.List(Of KeyValuePair(Of String, String))()
         While enumerator.MoveNext()
             Dim item As New KeyValuePair(Of String, String)(CStr(enumerator.Key), CStr(enumerator.Value))

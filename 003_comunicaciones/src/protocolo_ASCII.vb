@@ -141,7 +141,7 @@ Public Class protocolo_ascii
     ''' Two 7-bit bytes, high byte first: b0*128 + b1. For example 0x01, 0x05 gives 133. Advances i
     ''' by 2.
     ''' </summary>
-    Public Shared Function extraeBYTE(ByRef buffer As Byte(), ByRef i As Int16) As Byte
+    Public Shared Function extraeBYTE(ByRef buffer As Byte(), ByRef i As Int16) As UInt16
         Dim temp As Single = buffer(i) * 128
         Dim temp2 As Single = buffer(i + 1)
         Dim valor As Single = temp + temp2

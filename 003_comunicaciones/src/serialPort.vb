@@ -247,7 +247,7 @@ Public Class serialPort
         If basePort.IsOpen Then
             Me.cantidadBytesRecibidos = Me.basePort.BytesToRead
             Try
-                Dim bytesRead As Int32 = Me.basePort.Read(Me.bytesRecibidos, 0, cantidadBytesRecibidos)
+                Me.cantidadBytesRecibidos = Me.basePort.Read(Me.bytesRecibidos, 0, cantidadBytesRecibidos)
                 Me.raise_newDataArrived()
 
             Catch ex As Exception

@@ -2,22 +2,22 @@ Imports System.Text
 
 Public Class serialPortEnumerator
     Private Declare Function RegEnumValue Lib "advapi32.dll" Alias "RegEnumValueA" ( _
-        ByVal hKey As Integer, _
+        ByVal hKey As IntPtr, _
         ByVal dwIndex As Integer, _
         ByVal lpValueName As String, _
         ByRef lpcbValueName As Integer, _
-        ByVal lpReserved As Integer, _
+        ByVal lpReserved As IntPtr, _
         ByRef lpType As Integer, _
         ByRef lpData As Byte, _
         ByRef lpcbData As Integer) As Integer
 
     Private Declare Function RegOpenKey Lib "advapi32.dll" Alias "RegOpenKeyA" ( _
-        ByVal hKey As Integer, _
+        ByVal hKey As IntPtr, _
         ByVal lpSubKey As String, _
-        ByRef phkResult As Integer) As Integer
+        ByRef phkResult As IntPtr) As Integer
 
     Private Declare Function RegCloseKey Lib "advapi32.dll" ( _
-        ByVal hKey As Integer) As Integer
+        ByVal hKey As IntPtr) As Integer
 
     Const HKEY_LOCAL_MACHINE As Integer = &H80000002
     Const ERROR_NO_MORE_ITEMS As Short = 259
@@ -34,7 +34,8 @@ Public Class serialPortEnumerator
 
         ' Open the HKEY that contains the serial port information
         ' for enumeration.
-        Dim lKey As Integer
+        ' Handles are pointer-sized, so a 64-bit process gets the whole handle.
+        Dim lKey As IntPtr
         Try
             Dim lIndex As Integer
             Dim sName As String
@@ -43,7 +44,7 @@ Public Class serialPortEnumerator
             Dim lCountData As Integer
 
             lIndex = 0
-            If (RegOpenKey(HKEY_LOCAL_MACHINE, _
+            If (RegOpenKey(New IntPtr(HKEY_LOCAL_MACHINE), _
                 "Hardware\DEVICEMAP\SERIALCOMM", lKey) = 0) Then
 
                 ' Initialize the return value names.
@@ -57,7 +58,7 @@ Public Class serialPortEnumerator
 
                 ' Enumerate the registry key.
                 Do While RegEnumValue(lKey, lIndex, _
-                    sName, lCountValue, 0, _
+                    sName, lCountValue, IntPtr.Zero, _
                     0, bDataArray(0), lCountData) <> ERROR_NO_MORE_ITEMS
 
                     If lCountData > 0 Then
