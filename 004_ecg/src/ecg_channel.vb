@@ -184,10 +184,10 @@ Public Class ecg_channel
     ''' </summary>
     ''' <param name="min_max">Mínimo y máximo en unidades mV</param>
     Sub calc_height_mV(min_max As typedefs.strMinMax, scale As Single)
-        ' Example: min -1, max 3, med 1 and scale 1 give a height of 4 and a Y of 1 - 4 = -3.
+        ' Example: min -1, max 3, med 1 and scale 1 give a height of 4 and a Y of 1 - 2 = -1.
         With output_draw_area_mV
             .Height = scale * (min_max.max - min_max.min)
-            .Y = min_max.med * scale - .Height
+            .Y = min_max.med * scale - .Height / 2
         End With
     End Sub
     ''' <summary>
@@ -219,8 +219,9 @@ Public Class ecg_channel
     ''' </remarks>
     Public Function get_scaled_output_y(input_mV As Integer) As Single
         ' Pixels per mV is output_draw_area.Height / output_draw_area_mV.Height. That mV height is
-        ' zero after calc_draw_area until calc_height_mV runs.
-        Return (input_mV - output_draw_area_mV.Top) * output_draw_area.Height / output_draw_area_mV.Height + output_draw_area.Top + get_output_offset_y()
+        ' zero after calc_draw_area until calc_height_mV runs. The offset already holds the mV
+        ' origin and the area's top.
+        Return input_mV * output_draw_area.Height / output_draw_area_mV.Height + get_output_offset_y()
     End Function
     Public Function get_output_offset_y() As Single
         ' Si el offset output_offset.Y es negativo subirá la señal
