@@ -105,6 +105,40 @@ Public Class rg600_tests
         Assert.Equal(expected, manager.GetString("txt_files_filter", Globalization.CultureInfo.GetCultureInfo(culture)))
     End Sub
 
+    <Fact>
+    Public Sub language_lists_follow_the_chosen_ui_language()
+        Dim hilo = Threading.Thread.CurrentThread
+        Dim cultura = hilo.CurrentCulture, culturaUI = hilo.CurrentUICulture
+        Try
+            ' Formatting stays Spanish while the program's language is English.
+            hilo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("es-ES")
+            Dim loc As New Localizer("rg600.strings", GetType(registro).Assembly)
+            loc.cambiarIdioma("en")
+            Dim ingles = "Text files (*.txt)|*.txt|All files (*.*)|*.*"
+            Assert.Equal(ingles, loc.GetString("txt_files_filter"))
+            Assert.Contains(ingles, loc.GetStringsValues())
+            Assert.Contains(New KeyValuePair(Of String, String)("txt_files_filter", ingles), loc.GetStringsKeysAndValues())
+        Finally
+            hilo.CurrentCulture = cultura
+            hilo.CurrentUICulture = culturaUI
+            Globalization.CultureInfo.DefaultThreadCurrentUICulture = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub observableDictionary_keeps_the_dictionary_contract()
+        Dim d As New observableDictionary(Of String, Integer)
+        Dim eventos As New List(Of String)
+        AddHandler d.CollectionChanged, Sub(sender, e) eventos.Add(e.Action.ToString)
+        d.Item("a") = 1   ' a new key through the indexer is added
+        d.Add("a", 2)     ' an existing key is replaced, once
+        d.Remove("b")     ' a missing key removes nothing
+        Assert.False(d.Remove(New KeyValuePair(Of String, Integer)("a", 1)))
+        Assert.Equal(2, d.Item("a"))
+        Assert.True(d.Remove(New KeyValuePair(Of String, Integer)("a", 2)))
+        Assert.Equal({"Add", "Replace", "Remove"}, eventos)
+    End Sub
+
     <Theory>
     <InlineData(ecg_settings.GAIN_ENUM._2_5MM_MV, ecg.ecg_gain.ecg_gains.ECG_GAIN_X0_25)>
     <InlineData(ecg_settings.GAIN_ENUM._5MM_MV, ecg.ecg_gain.ecg_gains.ECG_GAIN_X0_5)>

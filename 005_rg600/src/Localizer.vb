@@ -65,9 +65,9 @@ Public Class Localizer
 
     Public Function GetStringsValues() As String()
 
-        ' This reads CurrentCulture, not the CurrentUICulture set by cambiarIdioma. The last True
+        ' This reads the CurrentUICulture set by cambiarIdioma, as GetString does. The last True
         ' lets lookup fall back to parent cultures.
-        Dim dict As IDictionaryEnumerator = manager.GetResourceSet(CultureInfo.CurrentCulture, True, True).GetEnumerator()
+        Dim dict As IDictionaryEnumerator = manager.GetResourceSet(CultureInfo.CurrentUICulture, True, True).GetEnumerator()
         Dim traducciones_list As New List(Of String)
 
         While dict.MoveNext()
@@ -79,7 +79,7 @@ Public Class Localizer
     End Function
     Public Function GetStringsKeysAndValues() As KeyValuePair(Of String, String)()
 
-        Dim dict As IDictionaryEnumerator = manager.GetResourceSet(CultureInfo.CurrentCulture, True, True).GetEnumerator()
+        Dim dict As IDictionaryEnumerator = manager.GetResourceSet(CultureInfo.CurrentUICulture, True, True).GetEnumerator()
         Dim traducciones_list As New List(Of KeyValuePair(Of String, String))
 
         While dict.MoveNext()

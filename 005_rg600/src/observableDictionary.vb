@@ -23,8 +23,11 @@ Public Class observableDictionary(Of TKey, TValue)
             Return [base](key)
         End Get
         Set(ByVal value As Object)
-            ' The old value is read first, so assigning a key not yet present throws. Use Add for
-            ' new keys.
+            ' A key not yet present is added, with an Add event.
+            If Not [base].ContainsKey(key) Then
+                Add(key, value)
+                Exit Property
+            End If
             Dim oldValue As TValue = [base](key)
             [base](key) = value
             OnCollectionChanged(New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Replace, New KeyValuePair(Of TKey, TValue)(key, value), New KeyValuePair(Of TKey, TValue)(key, oldValue)))
@@ -56,14 +59,13 @@ Public Class observableDictionary(Of TKey, TValue)
     End Property
 
     Public Sub Add(key As Object, value As Object) Implements IDictionary.Add
-        ' An existing key goes through Item, which raises its own Replace event before the Add
-        ' event below.
+        ' An existing key goes through Item, which raises a Replace event and no Add event.
         If Not [base].Keys.Contains(key) Then
             [base].Add(key, value)
+            OnCollectionChanged(New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, New KeyValuePair(Of TKey, TValue)(key, value)))
         Else
             Item(key) = value
         End If
-        OnCollectionChanged(New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, New KeyValuePair(Of TKey, TValue)(key, value)))
     End Sub
 
     Public Sub Clear() Implements IDictionary.Clear
@@ -73,7 +75,8 @@ Public Class observableDictionary(Of TKey, TValue)
     End Sub
 
     Public Sub Remove(key As Object) Implements IDictionary.Remove
-        ' A missing key throws here before anything is removed, so no event is raised.
+        ' A missing key removes nothing and raises no event.
+        If Not [base].ContainsKey(key) Then Exit Sub
         Dim value As TValue = [base].Item(key)
         Dim removed As Boolean = [base].Remove(key)
         OnCollectionChanged(New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, New KeyValuePair(Of TKey, TValue)(key, value)))
@@ -196,8 +199,8 @@ Public Class observableDictionary(Of TKey, TValue)
     End Function
 
     Public Function Remove(item As KeyValuePair(Of TKey, TValue)) As Boolean Implements ICollection(Of KeyValuePair(Of TKey, TValue)).Remove
-        ' The value in item is ignored and removal is by key alone. This returns True whenever it
-        ' returns, since a missing key throws in Remove(key).
+        ' Only a pair whose key and value are both stored is removed; otherwise False.
+        If Not Contains(item) Then Return False
         Remove(item.Key)
         Return True
     End Function
