@@ -6,7 +6,7 @@ Public Class Application
     ''' The splash is shown before the main window is built, so it stays visible while MainWindow is
     ''' constructed and during the five-second wait.
     ''' </summary>
-    Private Sub Application_Startup(sender As Object, e As StartupEventArgs) Handles Me.Startup
+    Private Async Sub Application_Startup(sender As Object, e As StartupEventArgs) Handles Me.Startup
         ' Create the initial splash screen.
         Dim w_splash As New SplashWindow
 
@@ -15,8 +15,8 @@ Public Class Application
 
         ' Create the main window for the application.
         Dim w_main As New MainWindow
-        ' Add five seconds delay to show the splash screen.
-        System.Threading.Thread.Sleep(5000)
+        ' Add five seconds delay to show the splash screen; the UI thread keeps drawing it.
+        Await Task.Delay(5000)
         ' Show the main window.
         w_main.Show()
 

@@ -36,6 +36,7 @@ Public Class errorHandler
                     writer.Write("Time: " + TimeString + vbCrLf)
                     writer.Write("Message: " + msg + vbCrLf)
                     writer.Write("StackTrace: " + stkTrace + vbCrLf)
+                    writer.Write("Additional info: " + additionalInfo + vbCrLf)
                     writer.Write("Date/Time: " + System.DateTime.Now.ToString() + vbCrLf)
                     writer.Write("================================================" + vbCrLf)
                     writer.Close()

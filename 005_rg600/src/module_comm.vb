@@ -153,8 +153,12 @@ Module module_comm
 												Case &H8
 													module_log.log_add(loc.GetString("handshake_communication_begins"))
 													received_data.Clear()
+													' A transfer cut short in the previous session adds nothing to this one.
+													receiving_ecg_data = 0
+													receiving_ecg_meas_data = 0
 
 													If ViewModel.export_log Then
+														If log_file IsNot Nothing Then log_file.Close()
 														log_file = New StreamWriter(Path.Combine(appCfg.logPath,
 															String.Format("record {0:0000}{1:00}{2:00}-{3:00}{4:00}{5:00}.txt", Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second)), False, Text.Encoding.UTF8, 1000)
 														closeLogFile = False
@@ -269,9 +273,10 @@ Module module_comm
 													module_log.log_add(loc.GetString("downloading_diagnosis"))
 
 													With r.diagnosis
-														' At least two NUL-separated texts are expected,
-														' otherwise the indexing below throws.
+														' Two NUL-separated texts are expected. An empty text
+														' leaves fewer entries, so two empty ones are appended.
 														Dim data_dia As String() = Text.Encoding.UTF8.GetString(frameData.ToArray(), 17, frameData.Count - 17 - 2).Split(New Char() {Chr(0)}, StringSplitOptions.RemoveEmptyEntries)
+														data_dia = data_dia.Concat({"", ""}).ToArray
 
 														For j As Integer = 0 To 1
 															If data_dia(j).Length > 0 Then

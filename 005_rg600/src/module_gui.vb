@@ -291,8 +291,9 @@ Public Module module_gui
 
             input_start = 0 'start_index
             input_end = width_channel_points 'end_index
-            If input_start + input_end > signal_filterd.Count - 1 Then
-                input_start = signal_filterd.Count - 1 - input_end
+            ' A window longer than the signal starts at its first sample.
+            If input_start + input_end > signal_filterd.Count Then
+                input_start = Math.Max(signal_filterd.Count - input_end, 0)
             End If
             .input_start_index = input_start
             .input_end_index = input_start + input_end

@@ -467,6 +467,8 @@ Public Module module_printer
             .Arrange(New Rect(New Point, availableDrawArea.Size))
             .Height = .DesiredSize.Height
             .UpdateLayout()
+            ' A block with no room left below it goes to a new page: the caller retries there.
+            If .Height + 10 > availableDrawArea.Height Then Return False
             FixedPage.SetTop(GridInformation, availableDrawArea.Top)
             FixedPage.SetLeft(GridInformation, availableDrawArea.Left)
             Dim codigo_grid = FixedPage.Children.Add(GridInformation)
@@ -1023,6 +1025,8 @@ Public Module module_printer
             .Arrange(New Rect(New Point, availableDrawArea.Size))
             .Height = .DesiredSize.Height
             .UpdateLayout()
+            ' A block with no room left below it goes to a new page: the caller retries there.
+            If .Height + 10 > availableDrawArea.Height Then Return False
             FixedPage.SetTop(GridMeasuremsValues, availableDrawArea.Top)
             FixedPage.SetLeft(GridMeasuremsValues, availableDrawArea.Left)
             Dim codigo_grid = FixedPage.Children.Add(GridMeasuremsValues)
@@ -1102,6 +1106,8 @@ Public Module module_printer
             .Arrange(New Rect(New Point, availableDrawArea.Size))
             .Height = .DesiredSize.Height
             .UpdateLayout()
+            ' A block with no room left below it goes to a new page: the caller retries there.
+            If .Height + 10 > availableDrawArea.Height Then Return False
             FixedPage.SetTop(GridDiagnosis, availableDrawArea.Top)
             FixedPage.SetLeft(GridDiagnosis, availableDrawArea.Left)
             FixedPage.Children.Add(GridDiagnosis)

@@ -223,6 +223,7 @@ Public Class vm_class
 					processNewData(data.ToArray, data.Count, False)
 
 				Loop
+				ficheiro.Close()
 
 			End If
 		End If

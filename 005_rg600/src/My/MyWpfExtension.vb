@@ -67,7 +67,7 @@ Namespace My
 
             <Global.System.Diagnostics.DebuggerHidden()>
             Private Shared Function Create__Instance__(Of T As {New, Global.System.Windows.Window})(ByVal Instance As T) As T
-                ' The type is recorded before New T(), so a constructor that reaches My.Windows
+                ' The type is recorded while New T() runs, so a constructor that reaches My.Windows
                 ' for its own type throws instead of recursing.
                 If Instance Is Nothing Then
                     If s_WindowBeingCreated IsNot Nothing Then
@@ -78,7 +78,11 @@ Namespace My
                         s_WindowBeingCreated = New Global.System.Collections.Hashtable()
                     End If
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return Instance
                 End If
