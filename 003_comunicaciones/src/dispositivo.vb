@@ -16,6 +16,15 @@ Public MustInherit Class dispositivo
     ''' each tick.
     ''' </summary>
     Protected Friend Shared dispositivos As New List(Of dispositivo)
+    ''' <summary>
+    ''' Threads other than the UI's walk this copy, taken under the list's lock, so a device added
+    ''' meanwhile waits for the next walk.
+    ''' </summary>
+    Protected Friend Shared Function dispositivos_copia() As dispositivo()
+        SyncLock dispositivos
+            Return dispositivos.ToArray()
+        End SyncLock
+    End Function
     Protected Friend Shared strings As New localizer("comunicaciones.dispositivo_strings", System.Reflection.Assembly.GetAssembly(GetType(comunicaciones.dispositivo)))
 
     Public Enum ESTADOS As Byte
@@ -449,13 +458,8 @@ Public MustInherit Class dispositivo
     End Sub
 
     Private Shared Sub timerTick_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timerTick.Elapsed
-        ' The timer thread walks a copy, so a device added meanwhile on the UI thread waits for
-        ' the next tick.
-        Dim lista() As dispositivo
-        SyncLock dispositivos
-            lista = dispositivos.ToArray()
-        End SyncLock
-        For Each d In lista
+
+        For Each d In dispositivos_copia()
             If d._timeoutTime > 0 Then
                 ' The timeout is counted down by the timer interval. Example: 250 goes 150, 50,
                 ' -50, so Timeout fires on the third tick, about 300 ms after sending. The value

@@ -19,7 +19,7 @@ Public Class usbhid
     End Sub
 
     Public Shared Function hidDevices() As hidDevice()
-        Return dispositivo.dispositivos.OfType(Of hidDevice).ToArray
+        Return dispositivo.dispositivos_copia().OfType(Of hidDevice).ToArray
     End Function
 
     Public Class hidWorker
