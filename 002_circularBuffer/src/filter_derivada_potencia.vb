@@ -192,8 +192,8 @@ Public Class filter_derivada_potencia
                 End If
 
                 ' Below _order the sum is 0, and 0 ^ _potencia is 0 for a positive power, 1 for
-                ' zero and infinity for a negative one. A negative sum with a fractional power gives NaN. Example:
-                ' sum -2, potencia 2 gives 4.
+                ' zero and infinity for a negative one. A negative sum with a fractional power
+                ' gives NaN. Example: sum -2, potencia 2 gives 4.
                 resultado = resultado ^ _potencia
 
                 ' salida holds the powered value before _ganancia is applied.

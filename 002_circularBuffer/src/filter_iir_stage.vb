@@ -177,7 +177,7 @@ Public Class filter_iir_stage
                     For filtro_den_indice As Integer = 1 To _coef_den.Count - 1
                         ' y[i-k] is read relative to salida.count, where the new output will land
                         ' once salida has been trimmed. The loop stops before index 0.
-                        If (salida.count >= filtro_den_indice And (salida.count - filtro_den_indice) < salida.count) = False Then
+                        If salida.count < filtro_den_indice Then
                             Exit For
                         End If
                         dato = salida(salida.count - filtro_den_indice)
@@ -286,7 +286,7 @@ Salir_OK:
                     Next
                     '<- dos movimientos
                     For filtro_den_indice As Integer = 1 To _coef_den.Count - 1
-                        If (salida.count >= filtro_den_indice And (salida.count - filtro_den_indice) < salida.count) = False Then
+                        If salida.count < filtro_den_indice Then
                             Exit For
                         End If
                         dato = salida(salida.count - filtro_den_indice)
@@ -385,7 +385,7 @@ Salir_OK:
                     Next
                     '<- dos movimientos
                     For filtro_den_indice As Integer = 1 To _coef_den.Count - 1
-                        If (salida.count >= filtro_den_indice And (salida.count - filtro_den_indice) < salida.count) = False Then
+                        If salida.count < filtro_den_indice Then
                             Exit For
                         End If
                         dato = salida(salida.count - filtro_den_indice)
@@ -485,7 +485,7 @@ Salir_OK:
                     Next
                     '<- dos movimientos
                     For filtro_den_indice As Integer = 1 To _coef_den.Count - 1
-                        If (salida.count >= filtro_den_indice And (salida.count - filtro_den_indice) < salida.count) = False Then
+                        If salida.count < filtro_den_indice Then
                             Exit For
                         End If
                         dato = salida(salida.count - filtro_den_indice)
