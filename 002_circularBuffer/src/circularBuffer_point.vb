@@ -47,7 +47,7 @@ Public Class circularBuffer_point
         Dim ro_height As Single = output_rect.Height - 1
         Dim ro_width As Single
         Dim escalaX As Single, escalaY As Single, left_pbox As Single, top_pbox As Single
-        Dim bottom As Single, right As Single, top As Single, left As Single
+        Dim bottom As Single, minX As Single, top As Single, maxX As Single
         left_pbox = output_rect.X
         top_pbox = output_rect.Y
         top = output_rect.Top
@@ -89,8 +89,8 @@ Public Class circularBuffer_point
         ' at top + 75.
         escalaY = ro_height / ri_height
 
-        right = output_rect.Right
-        left = output_rect.Left
+        minX = output_rect.Right
+        maxX = output_rect.Left
 
         If fromPreviousPoint Then
 
@@ -105,8 +105,8 @@ Public Class circularBuffer_point
                 ' The previous point is repeated first so the new segment joins the old curve.
                 puntos.addItem_MaxMin(New Point(x, lastPoint.Y))
 
-                right = x
-                left = x
+                minX = x
+                maxX = x
             End If
 
             x += escalaX
@@ -146,13 +146,13 @@ Public Class circularBuffer_point
             End Select
         End If
 
-        ' With all x inside output_rect, right ends as the smallest x drawn and left as the
+        ' With all x inside output_rect, minX ends as the smallest x drawn and maxX as the
         ' largest. updated_output_rect therefore covers only the columns touched.
-        If x < right Then
-            right = x
+        If x < minX Then
+            minX = x
         End If
-        If x > left Then
-            left = x
+        If x > maxX Then
+            maxX = x
         End If
 
 
@@ -198,11 +198,11 @@ Public Class circularBuffer_point
                 End Select
             End If
 
-            If x < right Then
-                right = x
+            If x < minX Then
+                minX = x
             End If
-            If x > left Then
-                left = x
+            If x > maxX Then
+                maxX = x
             End If
 
             If forceIntoRegion Then
@@ -221,9 +221,9 @@ Public Class circularBuffer_point
 
         Next
 
-        updated_output_rect.X = right
+        updated_output_rect.X = minX
         updated_output_rect.Y = top
-        updated_output_rect.Width = left - right
+        updated_output_rect.Width = maxX - minX
         updated_output_rect.Height = bottom - top
 
         If fromPreviousPoint Then
