@@ -51,19 +51,19 @@ Public Class filter_ma
     End Function
     Public Overloads Overrides Function execute(ByRef entrada As circularBuffer(Of Double), Optional punto As Integer = -1) As Double
         Dim resultado As Double
-        Dim en As Integer
+        Dim ventana As Integer
         'cálculo de media móvil
         If punto < 0 Then
             salida.clear()
-            en = _points
+            ventana = _points
             ' Limits the window to the samples actually held.
-            If en > entrada.count Then
-                en = entrada.count
+            If ventana > entrada.count Then
+                ventana = entrada.count
             End If
             For i As Integer = 0 To entrada.count - 1
 
                 resultado = 0
-                For j As Integer = 0 To en - 1
+                For j As Integer = 0 To ventana - 1
                     If i >= j Then
                         resultado += entrada(i - j)
                     End If
@@ -79,11 +79,11 @@ Public Class filter_ma
         Else
 
             resultado = 0
-            en = _points
-            If en > entrada.count Then
-                en = entrada.count
+            ventana = _points
+            If ventana > entrada.count Then
+                ventana = entrada.count
             End If
-            For j As Integer = 0 To en - 1
+            For j As Integer = 0 To ventana - 1
                 If punto >= j Then
                     resultado += entrada(punto - j)
                 End If
