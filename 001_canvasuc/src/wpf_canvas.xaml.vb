@@ -494,7 +494,6 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada As circularBuffer.circu
                                      ByVal modoVertical As enums.modosVertical,
                                      ByVal modoHorizontal As enums.modosHorizontal) As enums.informacion_dibujarCurva
 
-    Dim x As Single
     Dim y As Single
     Dim minimo As Single
     Dim maximo As Single
@@ -564,7 +563,6 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada() As Double, ByRef punt
                                      ByVal modoVertical As enums.modosVertical,
                                      ByVal modoHorizontal As enums.modosHorizontal) As enums.informacion_dibujarCurva
 
-    Dim x As Single
     Dim y As Single
     Dim minimo As Single
     Dim maximo As Single
