@@ -501,10 +501,10 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada As circularBuffer.circu
     Dim startInputSample As Single
     Dim endInputSample As Single
 
-    ' Null input or fewer than two samples returns 0 and leaves puntosSalida and lastPoint
+    ' Null input or fewer than two samples returns NO_OK and leaves puntosSalida and lastPoint
     ' untouched.
-    If puntosEntrada Is Nothing Then Return 0
-    If puntosEntrada.count < 2 Then Return 0
+    If puntosEntrada Is Nothing Then Return enums.informacion_dibujarCurva.NO_OK
+    If puntosEntrada.count < 2 Then Return enums.informacion_dibujarCurva.NO_OK
 
     Dim tmp_curve As New circularBuffer_point(CUInt(puntosEntrada.count))
 
@@ -570,8 +570,8 @@ Public Shared Function PrepararCurva(ByRef puntosEntrada() As Double, ByRef punt
     Dim startInputSample As Single
     Dim endInputSample As Single
 
-    If puntosEntrada Is Nothing Then Return 0
-    If puntosEntrada.Count < 2 Then Return 0
+    If puntosEntrada Is Nothing Then Return enums.informacion_dibujarCurva.NO_OK
+    If puntosEntrada.Count < 2 Then Return enums.informacion_dibujarCurva.NO_OK
 
     Dim tmp_curve As New circularBuffer_point(CUInt(puntosEntrada.Count))
 
