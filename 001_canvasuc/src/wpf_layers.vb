@@ -32,18 +32,18 @@ Public Class wpf_layers
     End Sub
 
     Public Sub AddLayer(drawingCallbackPriority As Integer, draw As Action(Of Visual, DrawingContext, wpf_layer_info), Optional notifyOnChange As wpf_layer_info.ChangeType = wpf_layer_info.ChangeType.Redraw, Optional zOrder As Integer = -1)
-        Dim n As New DrawingVisual
+        Dim visual As New DrawingVisual
         ' The default zOrder is the next slot. For example, the third child added gets 2.
         If (zOrder < 0) Then zOrder = m_children_visuals.Count
 
-        Dim r As New wpf_layer_info(zOrder, drawingCallbackPriority, draw, n, notifyOnChange)
+        Dim layer As New wpf_layer_info(zOrder, drawingCallbackPriority, draw, visual, notifyOnChange)
         ' The size is copied when the layer is added.
-        r.ActualWidth_Set = Me.ActualWidth
-        r.ActualHeight_Set = Me.ActualHeight
+        layer.ActualWidth_Set = Me.ActualWidth
+        layer.ActualHeight_Set = Me.ActualHeight
 
-        m_layers.Add(r)
-        m_children_visuals.Add(zOrder, r.Visual)
-        AddVisualChild(r.Visual)
+        m_layers.Add(layer)
+        m_children_visuals.Add(zOrder, layer.Visual)
+        AddVisualChild(layer.Visual)
     End Sub
 
     Public Sub AddObject_UI(ByRef o As Object, Optional zOrder As Integer = -1)
@@ -62,9 +62,9 @@ Public Class wpf_layers
 
             ' RenderOpen replaces the visual's previous content, and Close commits the new
             ' drawing.
-            Dim q = l.Visual.RenderOpen()
-            l.Draw.Invoke(l.Visual, q, l)
-            q.Close()
+            Dim dc = l.Visual.RenderOpen()
+            l.Draw.Invoke(l.Visual, dc, l)
+            dc.Close()
 
         Next
     End Sub
@@ -76,9 +76,9 @@ Public Class wpf_layers
     Public Sub Draw(layerIndex As Integer)
         If (m_layers.Count > layerIndex) Then
             Dim l = m_layers(layerIndex)
-            Dim q = l.Visual.RenderOpen()
-            l.Draw.Invoke(l.Visual, q, l)
-            q.Close()
+            Dim dc = l.Visual.RenderOpen()
+            l.Draw.Invoke(l.Visual, dc, l)
+            dc.Close()
         End If
     End Sub
 
