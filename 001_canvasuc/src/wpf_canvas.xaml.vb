@@ -68,7 +68,7 @@ End Function
 ' Convert page units to display units
 Public Function toDisplay(ByVal fromPageUnit As GraphicsUnit, ByVal dpi As Single, ByVal value As Single) As Single
     Select Case fromPageUnit
-        Case GraphicsUnit.Document : Return CSng(value * (dpi / 300))
+        Case GraphicsUnit.Document : Return value * (dpi / 300)
         ' At 96 dpi, 10 mm is about 37.8 display units.
         Case GraphicsUnit.Millimeter : Return CSng(value * (dpi / 25.4))
         Case GraphicsUnit.Display : Return value
