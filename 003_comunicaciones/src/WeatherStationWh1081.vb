@@ -189,19 +189,19 @@ Public Class WeatherStationWh1081
     End Sub
 
     Private Function readData_32bytes(ByVal address As UShort, ByVal firstRead As Boolean, Optional ByVal toAddress As Integer = -1) As Boolean
-        Static x(7) As Byte
+        Static readCommand(7) As Byte
 
         ' Read command, big-endian 16-bit address and length 0x20, then a second A1 00 00 20
         ' group; all 8 bytes go out in one report.
-        x(0) = &HA1
-        x(1) = address >> 8
-        x(2) = address And &HFF
-        x(3) = &H20
+        readCommand(0) = &HA1
+        readCommand(1) = address >> 8
+        readCommand(2) = address And &HFF
+        readCommand(3) = &H20
 
-        x(4) = &HA1
-        x(5) = &H0
-        x(6) = &H0
-        x(7) = &H20
+        readCommand(4) = &HA1
+        readCommand(5) = &H0
+        readCommand(6) = &H0
+        readCommand(7) = &H20
 
         ' With firstRead the reply fills tempMemory. The second pass writes memory, which is then
         ' compared with tempMemory.
@@ -210,7 +210,7 @@ Public Class WeatherStationWh1081
         Me.readAddress_to = toAddress
         Me.readCommand_step = 0
         Me.command = commands.Read32
-        Return Me.port.transmit(x, 0, 8)
+        Return Me.port.transmit(readCommand, 0, 8)
     End Function
 
     ''' <summary>
@@ -221,7 +221,7 @@ Public Class WeatherStationWh1081
     ''' </summary>
     Private Function actualizaCurrentData(ByVal posicion As Integer) As Boolean
         Dim temp As New wh1081_weatherRecord
-        Dim ok As Boolean = False
+        Dim rejected As Boolean = False
 
         temp._currentPositionTime = Me.readByteFromMemory(posicion)
         temp._indoorHumidity = Me.readByteFromMemory(posicion + 1)
@@ -230,12 +230,12 @@ Public Class WeatherStationWh1081
         temp._outdoorTemperature = Me.readShortFromMemory(posicion + 5) / 10
         temp._absolutePressure = Me.readUShortFromMemory(posicion + 7) / 10
 
-        If temp._indoorHumidity < 1 Or temp._indoorHumidity > 99 Then ok = True
-        If temp._indoorTemperature < -40 Or temp._indoorTemperature > 60 Then ok = True
-        If temp._absolutePressure < 920 Or temp._absolutePressure > 1080 Then ok = True
+        If temp._indoorHumidity < 1 Or temp._indoorHumidity > 99 Then rejected = True
+        If temp._indoorTemperature < -40 Or temp._indoorTemperature > 60 Then rejected = True
+        If temp._absolutePressure < 920 Or temp._absolutePressure > 1080 Then rejected = True
 
         ' A rejected record leaves data unchanged and raises no event.
-        If ok Then
+        If rejected Then
             Return False
         End If
 

@@ -83,12 +83,12 @@ Public MustInherit Class port
     ''' <param name="portName"></param>
     ''' <returns></returns>
     Public Shared Function getPortFromArray(ByRef ports() As port, portName As String) As port
-        Dim i() As port = Nothing
+        Dim lista() As port = Nothing
         ' The comparison ignores case and uses each port's ToString. Ports that don't override
         ' ToString all match the localized "port" text, and the first match wins.
-        i = (From x As port In ports Where x.ToString.ToUpper = portName.ToUpper).ToArray
-        If i.Count = 0 Then Return Nothing
-        Return i(0)
+        lista = (From x As port In ports Where x.ToString.ToUpper = portName.ToUpper).ToArray
+        If lista.Count = 0 Then Return Nothing
+        Return lista(0)
     End Function
 
 

@@ -31,7 +31,7 @@ Public Class protocolo_ascii_fenreto
     Public Delegate Sub newVarValueEventHandler(ByVal var As String, ByVal value As String)
     Public Delegate Sub memWrittenEventHandler(ByVal memId As UShort, startAddress As ULong, value() As Byte)
     Public Delegate Sub memErase_respEventHandler(memId As UShort, startAddress As ULong, mode As UShort, result As memory_erase_results)
-    Public Delegate Sub newMemValueEventHandler(memIs As UShort, startAddress As ULong, value() As Byte)
+    Public Delegate Sub newMemValueEventHandler(memId As UShort, startAddress As ULong, value() As Byte)
     Public Delegate Function procesaVariables_Delegate(ByRef data() As Byte, ByRef index As UShort, ByRef address As Byte) As Boolean
 #End Region
 
@@ -277,7 +277,7 @@ Public Class protocolo_ascii_fenreto
                                 ' non-hex text.
                                 Dim startAddress As ULong = Convert.ToUInt64(params2(0), 16)
 
-                                Dim param2 As New List(Of Byte)
+                                Dim valueBytes As New List(Of Byte)
 
                                 'este montón de líneas sirven para convertir tipos "AABBCC" a bytes
                                 If params2(1).Length Mod 2 = 1 Then
@@ -285,10 +285,10 @@ Public Class protocolo_ascii_fenreto
                                 End If
 
                                 For i As Integer = 0 To params2(1).Length - 1 Step 2
-                                    param2.Add(Val("&H" & params2(1)(i) & params2(1)(i + 1)))
+                                    valueBytes.Add(Val("&H" & params2(1)(i) & params2(1)(i + 1)))
                                 Next
 
-                                RaiseEvent newMemValue(memId, startAddress, param2.ToArray)
+                                RaiseEvent newMemValue(memId, startAddress, valueBytes.ToArray)
                             End If
                         End If
                     Case "wm"   'responde escritura de memoria
@@ -299,7 +299,7 @@ Public Class protocolo_ascii_fenreto
                             If params2.Count >= 2 Then
                                 Dim startAddress As ULong = Convert.ToUInt64(params2(0), 16)
 
-                                Dim param2 As New List(Of Byte)
+                                Dim valueBytes As New List(Of Byte)
 
                                 'este montón de líneas sirven para convertir tipos "AABBCC" a bytes
                                 If params2(1).Length Mod 2 = 1 Then
@@ -307,10 +307,10 @@ Public Class protocolo_ascii_fenreto
                                 End If
 
                                 For i As Integer = 0 To params2(1).Length - 1 Step 2
-                                    param2.Add(Val("&H" & params2(1)(i) & params2(1)(i + 1)))
+                                    valueBytes.Add(Val("&H" & params2(1)(i) & params2(1)(i + 1)))
                                 Next
 
-                                RaiseEvent memWritten(memId, startAddress, param2.ToArray)
+                                RaiseEvent memWritten(memId, startAddress, valueBytes.ToArray)
                             End If
                         End If
                     Case "em"   'responde borrado de memoria

@@ -173,8 +173,8 @@ Public Class protocolo_usb_bin : Inherits Protocol
             ' While a processor is installed, every received buffer goes to it instead of being
             ' parsed as a reply. It stays installed only if it returns
             ' DO_NOT_CLEAR_NEXT_PROCESSOR, and the caller gets OK whatever it returns.
-            Dim data As processNewData_results = next_newData_processor.Invoke(rxBuffer, cantidad)
-            If data <> processNewData_results.DO_NOT_CLEAR_NEXT_PROCESSOR Then
+            Dim processor_result As processNewData_results = next_newData_processor.Invoke(rxBuffer, cantidad)
+            If processor_result <> processNewData_results.DO_NOT_CLEAR_NEXT_PROCESSOR Then
                 next_newData_processor = Nothing
             End If
 
