@@ -20,8 +20,7 @@ Public Class Pb401LoadCell
     End Sub
 
     Public Sub sendDataRequest()
-        Dim l As Boolean
-        l = Me.transmit(DirectCast(Me._protocolo, binario7bits).sendDataRequest(Nothing).ToArray, 250)
+        Me.transmit(DirectCast(Me._protocolo, binario7bits).sendDataRequest(Nothing).ToArray, 250)
     End Sub
 
     ''' <summary>

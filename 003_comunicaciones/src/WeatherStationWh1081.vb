@@ -89,7 +89,7 @@ Public Class WeatherStationWh1081
                 ' and the current-record pointer.
                 Case hidDevice_information.estadosConexion.CONECTADO_PRIMERVOLCADO,
                         hidDevice_information.estadosConexion.CONECTADO_VOLCADOCOMPLETO
-                    Dim l As Boolean = readFixedBlockData()
+                    readFixedBlockData()
                 Case hidDevice_information.estadosConexion.DESCONECTADO
                     ' Clearing the header bytes makes isEepromInitialized false, so tick stops
                     ' polling until block 0 is read again.
@@ -134,9 +134,6 @@ Public Class WeatherStationWh1081
     End Function
 
     Private Sub setByteInMemory(ByVal address As Integer, ByVal value As Byte)
-        Dim thisByte As Byte
-
-        thisByte = Me.readByteFromMemory(address)
         Me.memory(address) = value
     End Sub
 
@@ -256,7 +253,7 @@ Public Class WeatherStationWh1081
         ' Reading block 0 again refreshes the pointer, and the read chain then fetches the record
         ' it points to.
         If Me.isEepromInitialized Then
-            Dim l As Boolean = readCurrentDataPosition()
+            readCurrentDataPosition()
         End If
 
     End Sub
@@ -296,15 +293,13 @@ Public Class WeatherStationWh1081
 
                 ' The first pass is done, so the same block is read again into memory.
                 If Not Me.tempMemory_readed Then
-                    Dim l As Boolean
-                    l = Me.readData_32bytes(Me.readAddress - 32, False, Me.readAddress_to)
+                    Me.readData_32bytes(Me.readAddress - 32, False, Me.readAddress_to)
                     Return True
                 Else
                     For cnt As Integer = 0 To 31
                         ' Any mismatch restarts this block with a fresh first pass.
                         If Me.memory((Me.readAddress - 32 + cnt) And &HFFFF) <> Me.tempMemory(cnt) Then
-                            Dim l As Boolean
-                            l = Me.readData_32bytes(Me.readAddress - 32, True, Me.readAddress_to)
+                            Me.readData_32bytes(Me.readAddress - 32, True, Me.readAddress_to)
                             Return True
                         End If
                     Next
@@ -314,7 +309,7 @@ Public Class WeatherStationWh1081
                     ' de currentData
                     If Me.readAddress <= 32 AndAlso Not Me.isEepromInitialized Then
                         'Es el primer bloque
-                        Dim l As Boolean = Me.readData_32bytes(0, True, Me.readAddress_to)
+                        Me.readData_32bytes(0, True, Me.readAddress_to)
                         Return True
                     End If
 
@@ -323,7 +318,7 @@ Public Class WeatherStationWh1081
                     If (Me.readAddress - 32) = Me.currentDataPosition Then
                         If Me.isEepromInitialized Then
                             If Not Me.actualizaCurrentData(Me.currentDataPosition) Then
-                                Dim l As Boolean = Me.readCurrentDataPosition
+                                Me.readCurrentDataPosition()
                                 Return True
                             End If
                         End If
@@ -331,14 +326,14 @@ Public Class WeatherStationWh1081
 
                     ' A readAddress_to of -1 means only one block is read.
                     If Me.readAddress < Me.readAddress_to Then
-                        Dim l As Boolean = Me.readData_32bytes(Me.readAddress, True, Me.readAddress_to)
+                        Me.readData_32bytes(Me.readAddress, True, Me.readAddress_to)
                         Return True
                     Else
                         ' Block 0 has just finished with a valid header, so the block holding the
                         ' current record is read next.
                         If Me.readAddress <= 32 AndAlso Me.isEepromInitialized Then
                             ' Si ya hemos llegado al momento de leer el current data
-                            Dim l As Boolean = Me.readData_32bytes(Me.currentDataPosition, True)
+                            Me.readData_32bytes(Me.currentDataPosition, True)
                             Return True
                         End If
                         ' Ya hemos terminado

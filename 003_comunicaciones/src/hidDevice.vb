@@ -81,7 +81,7 @@ Public MustInherit Class hidDevice
     Public Overloads Shared Function getHidDevice(lParam As Integer) As hidDevice
         ' Returns the first device in hidDevices order whose information has this lParam, or
         ' Nothing if none matches.
-        Dim lista() As dispositivo = (From x In usbhid.hidDevices() Where CType(x, hidDevice).information._lParam = lParam).ToArray
+        Dim lista() As dispositivo = (From x In usbhid.hidDevices() Where x.information._lParam = lParam).ToArray
         If lista Is Nothing Then Return Nothing
         If lista.Count < 1 Then Return Nothing
         Return lista(0)
@@ -95,7 +95,7 @@ Public MustInherit Class hidDevice
     Public Overloads Shared Function getHidDevice(vendorId As Integer, productId As Integer) As hidDevice
         ' When several devices share vendorId and productId, only the first in hidDevices order is
         ' returned.
-        Dim lista() As dispositivo = (From x In usbhid.hidDevices() Where CType(x, hidDevice).information._vendorId = vendorId And CType(x, hidDevice).information._productId = productId).ToArray
+        Dim lista() As dispositivo = (From x In usbhid.hidDevices() Where x.information._vendorId = vendorId And x.information._productId = productId).ToArray
         If lista Is Nothing Then Return Nothing
         If lista.Count < 1 Then Return Nothing
         Return lista(0)

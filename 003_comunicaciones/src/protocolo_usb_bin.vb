@@ -357,8 +357,7 @@ Public Class protocolo_usb_bin : Inherits Protocol
         ' PRIMER BYTE DEL PAQUETE, SE UTILIZA PARA COORELACIONAR 
         ' LA RESPUESTA, EL PROTOCOLO DEVUELVE EN EL MISMO PAQUETE Y EN LA MISMA POSICION
         ' COMO SE ENVIO. 
-        Dim paq As Byte() = New List(Of Byte) From {msg_number, PROTOCOLO_USB_BINARIO_MSG_TYPES.EXECUTE, PROTOCOLO_USB_BINARIO_CMDS.SYSTEM, PROTOCOLO_USB_BINARIO_CMDS_SYSTEM.SYSTEM_RESET}.ToArray()
-        Return paq
+        Return New List(Of Byte) From {msg_number, PROTOCOLO_USB_BINARIO_MSG_TYPES.EXECUTE, PROTOCOLO_USB_BINARIO_CMDS.SYSTEM, PROTOCOLO_USB_BINARIO_CMDS_SYSTEM.SYSTEM_RESET}.ToArray()
     End Function
 
     Public Overridable Function query_memory_read(ByVal mem_id As Byte, ByVal address As UInt32, count As UInt32) As Byte()
@@ -445,12 +444,11 @@ Public Class protocolo_usb_bin : Inherits Protocol
         ' PRIMER BYTE DEL PAQUETE, SE UTILIZA PARA COORELACIONAR 
         ' LA RESPUESTA, EL PROTOCOLO DEVUELVE EN EL MISMO PAQUETE Y EN LA MISMA POSICION
         ' COMO SE ENVIO. 
-        Dim paq As Byte() = New List(Of Byte) From {msg_number, _
+        Return New List(Of Byte) From {msg_number, _
                                                     PROTOCOLO_USB_BINARIO_MSG_TYPES.QUERY, _
                                                     PROTOCOLO_USB_BINARIO_CMDS.MEM, _
                                                     PROTOCOLO_USB_BINARIO_CMDS_MEM.MEM_READY_WE, _
                                                     mem_id}.ToArray()
-        Return paq
 
     End Function
 
@@ -459,12 +457,11 @@ Public Class protocolo_usb_bin : Inherits Protocol
         ' PRIMER BYTE DEL PAQUETE, SE UTILIZA PARA COORELACIONAR 
         ' LA RESPUESTA, EL PROTOCOLO DEVUELVE EN EL MISMO PAQUETE Y EN LA MISMA POSICION
         ' COMO SE ENVIO. 
-        Dim paq As Byte() = New List(Of Byte) From {msg_number, _
+        Return New List(Of Byte) From {msg_number, _
                                                     PROTOCOLO_USB_BINARIO_MSG_TYPES._SET, _
                                                     PROTOCOLO_USB_BINARIO_CMDS.MEM, _
                                                     PROTOCOLO_USB_BINARIO_CMDS_MEM.MEM_ERASE, _
                                                     mem_id}.ToArray()
-        Return paq
 
     End Function
 
@@ -473,11 +470,10 @@ Public Class protocolo_usb_bin : Inherits Protocol
         ' PRIMER BYTE DEL PAQUETE, SE UTILIZA PARA COORELACIONAR 
         ' LA RESPUESTA, EL PROTOCOLO DEVUELVE EN EL MISMO PAQUETE Y EN LA MISMA POSICION
         ' COMO SE ENVIO. 
-        Dim paq As Byte() = New List(Of Byte) From {msg_number, _
+        Return New List(Of Byte) From {msg_number, _
                                                     PROTOCOLO_USB_BINARIO_MSG_TYPES.QUERY, _
                                                     PROTOCOLO_USB_BINARIO_CMDS.VAR, _
                                                     id}.ToArray()
-        Return paq
 
     End Function
 
@@ -503,12 +499,11 @@ Public Class protocolo_usb_bin : Inherits Protocol
         ' PRIMER BYTE DEL PAQUETE, SE UTILIZA PARA COORELACIONAR 
         ' LA RESPUESTA, EL PROTOCOLO DEVUELVE EN EL MISMO PAQUETE Y EN LA MISMA POSICION
         ' COMO SE ENVIO. 
-        Dim paq As Byte() = New List(Of Byte) From {msg_number, _
+        Return New List(Of Byte) From {msg_number, _
                                                PROTOCOLO_USB_BINARIO_MSG_TYPES._SET, _
                                                PROTOCOLO_USB_BINARIO_CMDS.SYSTEM, _
                                                PROTOCOLO_USB_BINARIO_CMDS_SYSTEM.CMD_DATA, _
                                                PROTOCOLO_USB_BINARIO_CMD_DATA_MODES.COMMAND}.ToArray()
-        Return paq
 
     End Function
 
@@ -517,12 +512,11 @@ Public Class protocolo_usb_bin : Inherits Protocol
         ' PRIMER BYTE DEL PAQUETE, SE UTILIZA PARA COORELACIONAR 
         ' LA RESPUESTA, EL PROTOCOLO DEVUELVE EN EL MISMO PAQUETE Y EN LA MISMA POSICION
         ' COMO SE ENVIO. 
-        Dim paq As Byte() = New List(Of Byte) From {msg_number, _
+        Return New List(Of Byte) From {msg_number, _
                                                    PROTOCOLO_USB_BINARIO_MSG_TYPES._SET, _
                                                    PROTOCOLO_USB_BINARIO_CMDS.SYSTEM, _
                                                    PROTOCOLO_USB_BINARIO_CMDS_SYSTEM.CMD_DATA, _
                                                    PROTOCOLO_USB_BINARIO_CMD_DATA_MODES.DATA}.ToArray()
-        Return paq
 
     End Function
 
@@ -532,12 +526,11 @@ Public Class protocolo_usb_bin : Inherits Protocol
         ' PRIMER BYTE DEL PAQUETE, SE UTILIZA PARA COORELACIONAR 
         ' LA RESPUESTA, EL PROTOCOLO DEVUELVE EN EL MISMO PAQUETE Y EN LA MISMA POSICION
         ' COMO SE ENVIO. 
-        Dim paq As Byte() = New List(Of Byte) From {msg_number, _
+        Return New List(Of Byte) From {msg_number, _
                                                PROTOCOLO_USB_BINARIO_MSG_TYPES._SET, _
                                                PROTOCOLO_USB_BINARIO_CMDS.BOOT, _
                                                PROTOCOLO_USB_BINARIO_CMDS_BOOT._ERASE, _
                                                PROTOCOLO_USB_BINARIO_CMDS_BOOT_OBJECTS.APP}.ToArray()
-        Return paq
 
     End Function
 
@@ -576,8 +569,8 @@ Public Class protocolo_usb_bin : Inherits Protocol
             ' 4 + 32 = 45 bytes.
             Dim data As IEnumerable(Of Byte) = app.Skip(_sent_bytes).Take(DOWNLOAD_OBJECT_MAX_PACKET_SIZE)
             Dim pack_32 As Byte() = data.ToArray
-            _sent_bytes += CType(pack_32, IEnumerable(Of Byte)).Count()
-            paq.AddRange(BitConverter.GetBytes(CType(pack_32, IEnumerable(Of Byte)).Count()))
+            _sent_bytes += pack_32.Count()
+            paq.AddRange(BitConverter.GetBytes(pack_32.Count()))
             paq.AddRange(pack_32)
         End If
         Return paq.ToArray
