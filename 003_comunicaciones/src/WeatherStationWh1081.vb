@@ -190,12 +190,12 @@ Public Class WeatherStationWh1081
 
         ' Read command, big-endian 16-bit address and length 0x20, then a second A1 00 00 20
         ' group; all 8 bytes go out in one report.
-        readCommand(0) = &HA1
+        readCommand(0) = commands.Read32
         readCommand(1) = address >> 8
         readCommand(2) = address And &HFF
         readCommand(3) = &H20
 
-        readCommand(4) = &HA1
+        readCommand(4) = commands.Read32
         readCommand(5) = &H0
         readCommand(6) = &H0
         readCommand(7) = &H20

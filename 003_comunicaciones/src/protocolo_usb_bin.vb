@@ -263,7 +263,7 @@ Public Class protocolo_usb_bin : Inherits Protocol
                 ' Download replies echo the request layout: object id at byte 4, sequence number
                 ' in bytes 5 to 8, result code at byte 9.
                 Dim rta = CType(rxBuffer(9), PROTOCOLO_USB_BINARIO_ERROR_CODES)
-                If rta = 0 Then
+                If rta = PROTOCOLO_USB_BINARIO_ERROR_CODES.OK Then
                     If _sent_bytes < _total_bytes Then   '' Mientras sea menor, envio los otros comandos de descarga
 
                         ' The next chunk is built only after an OK reply to the previous one, so
