@@ -1,9 +1,7 @@
 Imports ecg
-Namespace Global.A
 Public Class AssemblyInfoAttribute
   Inherits Attribute
   Public Sub New(ByVal str As String)
 
   End Sub
 End Class
-End Namespace
