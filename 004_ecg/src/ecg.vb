@@ -390,24 +390,24 @@ Public Class ecg
     Private Sub qrs_detector(online As Boolean, Optional lastIndex As Integer = -1)
 
         ' Copies are passed so the previous bip can be compared with the new one afterwards.
-        Dim binn As Boolean = bip
-        Dim _bpm As Integer = bpm
-        ecg_analysis.busca_punto_PK(ecg_derivation.ecg_derivations.II, ecg_output.getData(ecg_derivation.ecg_derivations.II), puntosZonaInestable, online, binn, _bpm, lastIndex)
+        Dim bip_state As Boolean = bip
+        Dim bpm_value As Integer = bpm
+        ecg_analysis.busca_punto_PK(ecg_derivation.ecg_derivations.II, ecg_output.getData(ecg_derivation.ecg_derivations.II), puntosZonaInestable, online, bip_state, bpm_value, lastIndex)
 
         If online Then
             ' Edges only: true to false raises bip_off, false to true raises new_qrs. Offline runs
             ' raise neither.
-            If bip And Not binn Then
+            If bip And Not bip_state Then
                 RaiseEvent bip_off()
-            ElseIf Not bip And binn Then
+            ElseIf Not bip And bip_state Then
                 RaiseEvent new_qrs()
             End If
         End If
 
-        bip = binn
+        bip = bip_state
         ' The bpm setter always raises new_bpm, so the check limits the event to real changes.
-        If bpm <> _bpm Then
-            bpm = _bpm
+        If bpm <> bpm_value Then
+            bpm = bpm_value
         End If
 
     End Sub
