@@ -195,14 +195,14 @@ Public Class ecg_analysis
         Next
     End Sub
 
-    Default Public Property this(i As Integer) As strECGPoint(Of Double)
+    Default Public Property Item(i As Integer) As strECGPoint(Of Double)
         Get
             Dim tmp As New strECGPoint(Of Double)
             Dim chnl() As ecg_derivation.ecg_derivations = tmp.channels.Keys.ToArray
             For Each key In chnl
                 tmp.channels(key) = channels(key).data.item(i)
             Next
-            this = tmp
+            Item = tmp
         End Get
         Set(value As strECGPoint(Of Double))
             Dim chnl() As ecg_derivation.ecg_derivations = value.channels.Keys.ToArray
