@@ -263,14 +263,14 @@ Public Class ecg_analysis
                 ' On the first output the channel is padded with zeros. For a whole
                 ' puntosZonaInestable of 50, 47 zeros are added and the first real value lands at
                 ' index 47.
-                If channels(100 + derivacion).data.count = 0 Then
+                If channels(ecg_derivation.ecg_derivations.PAN_TOMPKINS + derivacion).data.count = 0 Then
                     For i = 0 To puntosZonaInestable - 4
-                        channels(100 + derivacion).data.add(0)
+                        channels(ecg_derivation.ecg_derivations.PAN_TOMPKINS + derivacion).data.add(0)
                     Next
                 End If
                 ' The channel key is the lead plus 100. This relies on the enum placing each
                 ' PAN_TOMPKINS_ channel 100 above its lead, or the lookup throws.
-                channels(100 + derivacion).data.add(tmp)
+                channels(ecg_derivation.ecg_derivations.PAN_TOMPKINS + derivacion).data.add(tmp)
             End If
 
         End With
@@ -290,13 +290,13 @@ Public Class ecg_analysis
 
             If .Last.filters(derivacion).salida.count > puntosZonaInestable Then
 
-                If channels(300 + derivacion).data.count = 0 Then
+                If channels(ecg_derivation.ecg_derivations.LYNN_DERIVADA + derivacion).data.count = 0 Then
                     For i = 0 To puntosZonaInestable - 4
-                        channels(300 + derivacion).data.add(0)
+                        channels(ecg_derivation.ecg_derivations.LYNN_DERIVADA + derivacion).data.add(0)
                     Next
                 End If
                 ' The same offset rule applies with 300 for the LYNN_DERIVADA_ channels.
-                channels(300 + derivacion).data.add(tmp)
+                channels(ecg_derivation.ecg_derivations.LYNN_DERIVADA + derivacion).data.add(tmp)
             End If
 
         End With
@@ -317,13 +317,13 @@ Public Class ecg_analysis
 
             If .Last.filters(derivacion).salida.count > puntosZonaInestable Then
 
-                If channels(200 + derivacion).data.count = 0 Then
+                If channels(ecg_derivation.ecg_derivations.DERIVADA + derivacion).data.count = 0 Then
                     For i = 0 To puntosZonaInestable - 4
-                        channels(200 + derivacion).data.add(0)
+                        channels(ecg_derivation.ecg_derivations.DERIVADA + derivacion).data.add(0)
                     Next
                 End If
                 ' The same offset rule applies with 200 for the DERIVADA_ channels.
-                channels(200 + derivacion).data.add(tmp)
+                channels(ecg_derivation.ecg_derivations.DERIVADA + derivacion).data.add(tmp)
             End If
 
         End With
