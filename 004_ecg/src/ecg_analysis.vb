@@ -450,7 +450,7 @@ Public Class ecg_analysis
         ' ventana is two seconds of samples and ventana2 is the 200 ms minimum gap between
         ' accepted beats. At 500 Hz these are 1000 and 100 samples.
         Dim ventana As Int32 = _samplingFrequency * 2
-        Dim ventana2 As Double = samplingFrequency / 1000 * 200
+        Dim ventana2 As Double = samplingFrequency / 1000 * complex.MIN_RR_DISTANCE_MS
         Dim index_a_revisar As Single = filtros_pan_tompkins.Last.filters(derivacion).salida.item(lastIndex)
 
 
@@ -496,7 +496,7 @@ Public Class ecg_analysis
                         If (Not (pm3 Or cambioD)) Then
                             pm3 = True
                             time_at_first_spike = lastIndex
-                            rr_time_window = samplingFrequency / 1000 * 100
+                            rr_time_window = samplingFrequency / 1000 * complex.MAX_QRS_WIDTH_MS
                             error_identificacion = 1
                         End If
                     End If
@@ -602,7 +602,7 @@ Public Class ecg_analysis
                                 ' Maps the window position back to an input index, since the copy
                                 ' began at puntosZonaInestable.
                                 time_at_first_spike = counter2 + puntosZonaInestable
-                                rr_time_window = samplingFrequency / 1000 * 100
+                                rr_time_window = samplingFrequency / 1000 * complex.MAX_QRS_WIDTH_MS
                                 error_identificacion = 1
                             End If
                         End If
