@@ -267,7 +267,7 @@ Public Class ecg
                     For Each d In keys
                         If filtros(i).filters.ContainsKey(d) Then
                             If filtros(i).filters(d) IsNot Nothing Then
-                                Dim _d As Double = filtros(i).filters(d).execute(filtros(i - 1).filters(d).salida)
+                                filtros(i).filters(d).execute(filtros(i - 1).filters(d).salida)
                             End If
                         End If
                     Next

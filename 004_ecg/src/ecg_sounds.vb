@@ -57,7 +57,7 @@ Public Class ecg_sounds
             Next
             bw.Flush()
             ' Rewinds so a player reads from the header.
-            Dim tmp As Long = output.Seek(0, System.IO.SeekOrigin.Begin)
+            output.Seek(0, System.IO.SeekOrigin.Begin)
         End Sub
 
     End Class
@@ -123,7 +123,7 @@ Public Class ecg_sounds
                     bw.Write(SoundByte)
                 Next
                 bw.Flush()
-                Dim tmp As Long = output.Seek(0, IO.SeekOrigin.Begin)
+                output.Seek(0, IO.SeekOrigin.Begin)
                 'Execute the sound.
                 Using playlocal As New System.Media.SoundPlayer(output)
                     playlocal.PlaySync()
