@@ -451,7 +451,7 @@ Public Class ecg_analysis
         ' accepted beats. At 500 Hz these are 1000 and 100 samples.
         Dim ventana As Int32 = _samplingFrequency * 2
         Dim ventana2 As Double = samplingFrequency / 1000 * complex.MIN_RR_DISTANCE_MS
-        Dim index_a_revisar As Single = filtros_pan_tompkins.Last.filters(derivacion).salida.item(lastIndex)
+        Dim valor_a_revisar As Single = filtros_pan_tompkins.Last.filters(derivacion).salida.item(lastIndex)
 
 
         ' Resizes the threshold window whenever a change in sampling frequency changes its length.
@@ -486,7 +486,7 @@ Public Class ecg_analysis
                 ' pm3 marks the first rise above threshold, cambio2 the fall after it, cambioD a
                 ' second rise, and pmD the second fall that completes the beat. The second rise
                 ' clears the timeout, so only the final fall can end that beat.
-                If (index_a_revisar > b_threshold) Then
+                If (valor_a_revisar > b_threshold) Then
                     If (cambio2) Then
                         cambio2 = False
                         cambioD = True
@@ -577,7 +577,7 @@ Public Class ecg_analysis
                 rr_time_window = 0
 
                 For counter2 = 0 To b_adquisicion_buffer.GetUpperBound(0)
-                    index_a_revisar = b_adquisicion_buffer(counter2)
+                    valor_a_revisar = b_adquisicion_buffer(counter2)
 
                     If (rr_time_window <> 0) Then
                         rr_time_window -= 1
@@ -590,7 +590,7 @@ Public Class ecg_analysis
                         End If
                     End If
 
-                    If (index_a_revisar > b_threshold) Then
+                    If (valor_a_revisar > b_threshold) Then
                         If (cambio2) Then
                             cambio2 = False
                             cambioD = True
