@@ -1,6 +1,5 @@
 Imports System.Windows.Controls
 Imports System.Windows.Media.Animation
-Imports comunicaciones.comm_utils
 
 Module module_vm
 

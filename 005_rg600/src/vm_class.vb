@@ -1,6 +1,4 @@
 Imports comunicaciones
-Imports comunicaciones.comm_utils
-Imports comunicaciones.ecg_utils
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Windows

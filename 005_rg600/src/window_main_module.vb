@@ -1,4 +1,3 @@
-Imports comunicaciones.comm_utils
 Imports System.Globalization
 Imports System.Windows
 Imports System.Windows.Data
