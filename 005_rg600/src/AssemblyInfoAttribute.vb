@@ -1,8 +1,6 @@
 Imports rg600
 Imports System
 
-Namespace Global.A
-
 ''' <summary>
 ''' The constructor ignores its string, so the attribute keeps no value that can be read back.
 ''' </summary>
@@ -12,4 +10,3 @@ Public Class AssemblyInfoAttribute
     Public Sub New(ByVal str As String)
     End Sub
 End Class
-End Namespace
