@@ -304,7 +304,7 @@ Public Module module_gui
                           .output_draw_area,
                           input_start, input_end, False,
                           channel.output_lastPoint,
-                          CType(1, circularBuffer.enums.modosVertical), CType(2, circularBuffer.enums.modosHorizontal))
+                          circularBuffer.enums.modosVertical.FIXED, circularBuffer.enums.modosHorizontal.FIXED_RESTART)
 
             ' The bitmap stays locked from here until Unlock below. GDI+ writes straight into the
             ' back buffer, and AddDirtyRect is only valid while the bitmap is locked.
@@ -337,7 +337,7 @@ Public Module module_gui
                 End If
 
                 If cbCurva.count > 0 Then
-                    CurvaToCanvas(g, cbCurva.toArray_pointf(), .output_draw_pen_signal_gdi, CType(0, canvas_uc.canvas.modosDibujo))
+                    CurvaToCanvas(g, cbCurva.toArray_pointf(), .output_draw_pen_signal_gdi, canvas_uc.canvas.modosDibujo.LINEAS)
                 End If
 
                 g.Dispose()
@@ -410,7 +410,7 @@ Public Module module_gui
                           .output_draw_area,
                           input_start, input_end, False,
                           channel.output_lastPoint,
-                          CType(1, circularBuffer.enums.modosVertical), CType(2, circularBuffer.enums.modosHorizontal))
+                          circularBuffer.enums.modosVertical.FIXED, circularBuffer.enums.modosHorizontal.FIXED_RESTART)
 
             signal_bitmap.Lock()
             Using bmpS As New System.Drawing.Bitmap(signal_bitmap.PixelWidth, signal_bitmap.PixelHeight, signal_bitmap.BackBufferStride, System.Drawing.Imaging.PixelFormat.Format32bppPArgb, signal_bitmap.BackBuffer)
@@ -437,7 +437,7 @@ Public Module module_gui
 
                 If cbCurva.count > 0 Then
                     CurvaToCanvas(g, cbCurva.toArray_pointf(),
-                                  .output_draw_pen_signal_gdi, CType(0, canvas_uc.canvas.modosDibujo))
+                                  .output_draw_pen_signal_gdi, canvas_uc.canvas.modosDibujo.LINEAS)
                 End If
 
                 g.Dispose()
