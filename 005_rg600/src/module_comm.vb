@@ -44,8 +44,8 @@ Module module_comm
 	''' number at 8-9, then the payload. The last two bytes are never copied into study data.
 	''' </summary>
 	Public Sub processNewData(rxBuffer As Byte(), cantidad As Integer, Optional transmit_response As Boolean = True)
-		Static simbol_1 As UInt16 = 0
-		Static simbol_n As UInt16 = 0
+		Static frame_length As UInt16 = 0
+		Static frame_number As UInt16 = 0
 		Static r As registro = Nothing
 		Static log_file As StreamWriter
 		Static closeLogFile As Boolean = False
@@ -87,15 +87,15 @@ Module module_comm
 						End If
 					Case 4
 						frameData.Add(rxBuffer(i))
-						simbol_1 = rxBuffer(i)
+						frame_length = rxBuffer(i)
 
 						Continue For
 					Case 5
 						frameData.Add(rxBuffer(i))
-						simbol_1 += rxBuffer(i) * 256
+						frame_length += rxBuffer(i) * 256
 						' The length includes the 10 header bytes. Anything under 11 could never
-						' be matched at Count = simbol_1, so the bytes would pile up without end.
-						If simbol_1 < 11 Then
+						' be matched at Count = frame_length, so the bytes would pile up without end.
+						If frame_length < 11 Then
 							frameData.Clear()
 						End If
 
@@ -110,21 +110,21 @@ Module module_comm
 						Continue For
 					Case 8
 						frameData.Add(rxBuffer(i))
-						simbol_n = rxBuffer(i)
+						frame_number = rxBuffer(i)
 
 						Continue For
 					Case 9
 						frameData.Add(rxBuffer(i))
-						simbol_n += rxBuffer(i) * 256
+						frame_number += rxBuffer(i) * 256
 
 						Continue For
 					Case Else
 						frameData.Add(rxBuffer(i))
-						If frameData.Count = simbol_1 Then
+						If frameData.Count = frame_length Then
 							' A frame is processed only when its number is greater than the count
 							' of frames already stored. A repeated frame is skipped here but is
 							' still acknowledged below.
-							If simbol_n > received_data.Count Then
+							If frame_number > received_data.Count Then
 								' Ecg and measurement blocks can span frames. Once a 0x05 or 0x06
 								' frame announces more bytes than it carries, the next frames
 								' contribute from offset 10. That copy happens before the command
@@ -322,10 +322,10 @@ Module module_comm
 							frameData.Clear()
 
 							If transmit_response = True Then
-								Dim a_00 As Boolean = i_port.transmit(answer(simbol_n))
+								Dim a_00 As Boolean = i_port.transmit(answer(frame_number))
 							End If
 
-							ViewModel.operation = simbol_n
+							ViewModel.operation = frame_number
 						End If
 				End Select
 			Next
