@@ -322,7 +322,7 @@ Module module_comm
 							frameData.Clear()
 
 							If transmit_response = True Then
-								Dim a_00 As Boolean = i_port.transmit(answer(frame_number))
+								i_port.transmit(answer(frame_number))
 							End If
 
 							ViewModel.operation = frame_number

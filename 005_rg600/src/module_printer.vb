@@ -110,8 +110,8 @@ Public Module module_printer
         ' header and footer change availableDrawArea through ByRef, so the Rect returned below is
         ' the space left between them. header goes first: it moves Y down and cuts Height by the
         ' same amount, so Bottom is unchanged for footer.
-        Dim availableDrawArea_header_adjusted = header(FixedDocument.Pages.Count, FixedPage, availableDrawArea)
-        Dim availableDrawArea_footer_adjusted = footer(FixedDocument.Pages.Count, FixedPage, availableDrawArea)
+        header(FixedDocument.Pages.Count, FixedPage, availableDrawArea)
+        footer(FixedDocument.Pages.Count, FixedPage, availableDrawArea)
 
         Return availableDrawArea
     End Function
@@ -176,7 +176,7 @@ Public Module module_printer
         FixedPage.SetTop(separator_line, availableDrawArea.Top + GridHeader.Height + 5)
         FixedPage.SetLeft(separator_line, availableDrawArea.Left)
 
-        Dim cod_chidrem3 As Integer = FixedPage.Children.Add(separator_line)
+        FixedPage.Children.Add(separator_line)
 
         ' Consumes the header height plus 10 units. The line sits 5 units below the grid, leaving
         ' 5 more before the content. At 96 units per inch, 10 units is about 2.6 mm.
@@ -215,7 +215,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 1)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Right
             End With
-            Dim cod_childrem1 = GridFooter.Children.Add(pagetext)
+            GridFooter.Children.Add(pagetext)
 
             .Measure(availableDrawArea.Size)
             .Arrange(New Rect(New Point, availableDrawArea.Size))
@@ -227,7 +227,7 @@ Public Module module_printer
             FixedPage.SetTop(GridFooter, availableDrawArea.Bottom - .Height)
             FixedPage.SetLeft(GridFooter, availableDrawArea.Left)
 
-            Dim cod_childrem2 As Integer = FixedPage.Children.Add(GridFooter)
+            FixedPage.Children.Add(GridFooter)
 
         End With
 
@@ -241,7 +241,7 @@ Public Module module_printer
         FixedPage.SetTop(separator_line, availableDrawArea.Bottom - GridFooter.Height - 5)
         FixedPage.SetLeft(separator_line, availableDrawArea.Left)
 
-        Dim cod_chidrem3 As Integer = FixedPage.Children.Add(separator_line)
+        FixedPage.Children.Add(separator_line)
 
         ' Only Height shrinks and Y stays put, because the footer takes its space from the bottom.
         availableDrawArea.Height = availableDrawArea.Height - (GridFooter.Height + 10)
@@ -373,7 +373,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnSpanProperty, 4)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim txt_cod1 = .Children.Add(record_id)
+            .Children.Add(record_id)
 
             Dim study_id = New TextBlock
             With study_id
@@ -386,7 +386,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnSpanProperty, 4)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim txt_cod2 = .Children.Add(study_id)
+            .Children.Add(study_id)
 
             Dim study_date = New TextBlock
             With study_date
@@ -399,7 +399,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnSpanProperty, 4)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim txt_cod3 = .Children.Add(study_date)
+            .Children.Add(study_date)
 
             Dim age_persona = New TextBlock
             With age_persona
@@ -416,7 +416,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnSpanProperty, 3)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim codtxt = .Children.Add(age_persona)
+            .Children.Add(age_persona)
 
             Dim gender_persona = New TextBlock
             With gender_persona
@@ -446,7 +446,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnSpanProperty, 3)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim txtcod2 = .Children.Add(height_persona)
+            .Children.Add(height_persona)
 
             Dim weight_persona = New TextBlock
             With weight_persona
@@ -471,7 +471,7 @@ Public Module module_printer
             If .Height + 10 > availableDrawArea.Height Then Return False
             FixedPage.SetTop(GridInformation, availableDrawArea.Top)
             FixedPage.SetLeft(GridInformation, availableDrawArea.Left)
-            Dim codigo_grid = FixedPage.Children.Add(GridInformation)
+            FixedPage.Children.Add(GridInformation)
         End With
         ' Leaves a 10-unit (about 2.6 mm) gap below the block before the next section.
         availableDrawArea.Height = availableDrawArea.Height - (GridInformation.Height + 10)
@@ -617,7 +617,7 @@ Public Module module_printer
         FixedPage.SetTop(directImageSignal_lines, directImageSignal.Top)
         FixedPage.SetLeft(directImageSignal_lines, directImageSignal.Left)
 
-        Dim cod1 = FixedPage.Children.Add(directImageSignal_lines)
+        FixedPage.Children.Add(directImageSignal_lines)
 
         ' Same position as the signal image, so the two bitmaps overlay each other pixel for
         ' pixel.
@@ -626,7 +626,7 @@ Public Module module_printer
 
         ' Added after the signal image at the same position and size, so in page order it lies on
         ' top of the signal image.
-        Dim cod2 = FixedPage.Children.Add(directImageSignal_background)
+        FixedPage.Children.Add(directImageSignal_background)
 
         ' Moves the area below the strip so the next section starts after it.
         availableDrawArea.Offset(0, directImageSignal.Height)
@@ -701,7 +701,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 0)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim codigo_texto24horas = .Children.Add(Txt_Speed)
+            .Children.Add(Txt_Speed)
 
             .Measure(availableDrawArea.Size)
             .Arrange(New Rect(New Point, availableDrawArea.Size))
@@ -712,7 +712,7 @@ Public Module module_printer
             FixedPage.SetLeft(Grid_Speed, availableDrawArea.Left)
 
 
-            Dim codigo_grid24horas = FixedPage.Children.Add(Grid_Speed)
+            FixedPage.Children.Add(Grid_Speed)
         End With
         availableDrawArea.Height = availableDrawArea.Height - (Grid_Speed.Height + 0)
         availableDrawArea.Y = availableDrawArea.Y + (Grid_Speed.Height + 0)
@@ -806,11 +806,11 @@ Public Module module_printer
         End Using
         FixedPage.SetTop(directImageSignal_lines, directImageSignal.Top)
         FixedPage.SetLeft(directImageSignal_lines, directImageSignal.Left)
-        Dim cod1 = FixedPage.Children.Add(directImageSignal_lines)
+        FixedPage.Children.Add(directImageSignal_lines)
 
         FixedPage.SetTop(directImageSignal_background, directImageSignal.Top)
         FixedPage.SetLeft(directImageSignal_background, directImageSignal.Left)
-        Dim cod2 = FixedPage.Children.Add(directImageSignal_background)
+        FixedPage.Children.Add(directImageSignal_background)
 
         availableDrawArea.Offset(0, directImageSignal.Height)
         availableDrawArea.Height = availableDrawArea.Height - directImageSignal.Height
@@ -868,7 +868,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 0)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim codigo_texto_p_value = .Children.Add(text_p_value)
+            .Children.Add(text_p_value)
 
             Dim text_pr_value = New TextBlock
             With text_pr_value
@@ -879,7 +879,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 1)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim codigo_text_pr_value = .Children.Add(text_pr_value)
+            .Children.Add(text_pr_value)
 
 
             Dim text_qrs_value = New TextBlock
@@ -891,7 +891,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 2)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim codigo_texto_qrs_value = .Children.Add(text_qrs_value)
+            .Children.Add(text_qrs_value)
 
             Dim text_qt_value = New TextBlock
             With text_qt_value
@@ -902,7 +902,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 3)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim codigo_texto_qt_value = .Children.Add(text_qt_value)
+            .Children.Add(text_qt_value)
 
             Dim text_qtc_value = New TextBlock
             With text_qtc_value
@@ -937,7 +937,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 1)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim codigo_text_rv6_value = .Children.Add(text_rv6_value)
+            .Children.Add(text_rv6_value)
 
             Dim text_sv1_value = New TextBlock
             With text_sv1_value
@@ -948,7 +948,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 2)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim codigo_txt_sv1_value = .Children.Add(text_sv1_value)
+            .Children.Add(text_sv1_value)
 
             Dim text_rv5_value = New TextBlock
             With text_rv5_value
@@ -959,7 +959,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 3)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim txt_rv5_value_cod = .Children.Add(text_rv5_value)
+            .Children.Add(text_rv5_value)
 
             Dim text_sv1_rv5_value = New TextBlock
             With text_sv1_rv5_value
@@ -971,7 +971,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 4)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim txt_sv1_rv5_value_cod = .Children.Add(text_sv1_rv5_value)
+            .Children.Add(text_sv1_rv5_value)
 
 
             Dim text_axis_value = New TextBlock
@@ -995,7 +995,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 1)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim codigo_text_axis_value_p = .Children.Add(text_axis_value_p)
+            .Children.Add(text_axis_value_p)
 
 
             Dim text_axis_value_qrs = New TextBlock
@@ -1007,7 +1007,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 2)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim txt_codigo_text_axis_value_qrs = .Children.Add(text_axis_value_qrs)
+            .Children.Add(text_axis_value_qrs)
 
 
             Dim text_axis_value_t = New TextBlock
@@ -1019,7 +1019,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 3)
                 .HorizontalAlignment = Windows.HorizontalAlignment.Left
             End With
-            Dim txt_text_axis_value_t = .Children.Add(text_axis_value_t)
+            .Children.Add(text_axis_value_t)
 
             .Measure(availableDrawArea.Size)
             .Arrange(New Rect(New Point, availableDrawArea.Size))
@@ -1029,7 +1029,7 @@ Public Module module_printer
             If .Height + 10 > availableDrawArea.Height Then Return False
             FixedPage.SetTop(GridMeasuremsValues, availableDrawArea.Top)
             FixedPage.SetLeft(GridMeasuremsValues, availableDrawArea.Left)
-            Dim codigo_grid = FixedPage.Children.Add(GridMeasuremsValues)
+            FixedPage.Children.Add(GridMeasuremsValues)
         End With
         availableDrawArea.Height = availableDrawArea.Height - (GridMeasuremsValues.Height + 10)
         availableDrawArea.Y = availableDrawArea.Y + (GridMeasuremsValues.Height + 10)
@@ -1085,7 +1085,7 @@ Public Module module_printer
                 .SetValue(Grid.ColumnProperty, 0)
                 .SetValue(Grid.ColumnSpanProperty, 2)
             End With
-            Dim cod_separator = .Children.Add(separator_line)
+            .Children.Add(separator_line)
 
             Dim text_pro_diagnosis = New TextBlock
             With text_pro_diagnosis
